@@ -7,10 +7,6 @@ Imports Microsoft.VisualBasic
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
-    ''' <summary>
-    ''' 3 * 3600 = 10800 ticks.
-    ''' </summary>
-    Const BULLETFLIGHTTIME As Integer = 3 * 3600
 
     Private Sub MapApplyProperties()
         MapID = WorldMapIndex(SGV.X, SGV.Y)

@@ -6,7 +6,6 @@ Imports Microsoft.DirectX.AudioVideoPlayback
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
-    Private Const GeneralWall = "3/?" + CStr(Chr(34)) + "#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94)
     Private Sub KeyPressHandling(ByVal ProcLeft As Boolean, ByVal ProcUp As Boolean, ByVal ProcRight As Boolean, ByVal ProcDown As Boolean, ByVal AutoFace As Boolean)
         Dim GenWall As String, tmp As Integer
         If HasRaft = True Then GenWall = GeneralWall Else GenWall = GeneralWall & "2vwxy"

@@ -5,37 +5,9 @@ Partial Public Class Form1
 
     'These are all of the characters I've discovered from the Font1.bmp file.
 
-    ''' <summary>
-    ''' Each corner list below holds every character of its plain list plus extra tiles, so a check
-    ''' across a cell boundary can only find more walls. A new wall tile has to be added to the
-    ''' plain list and to both of its corner lists.
-    ''' </summary>
-    Const DesBLeftWll = "5DFHJKMNdfhjkmnt3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94)
-    'Destination characters whose cells require a wall on the left
-    Const DesBLeftUpCrnWll = "DFHJKMNdfhjkmn3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) & "5CGILcgilt"
-    'Destination characters whose cells require a left wall as well as a top wall on the left
-    Const DesBLeftDnCrnWll = "DFHJKMNdfhjkmn3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) & "5AEILaeilt"
-    'Destination characters whose cells require a left wall as well as a bottom wall on the left
 
-    Const DesBUpWll = "5CGIJLMNcgijlmnu3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) 'Destination characters whose cells require a wall on the top
-    Const DesBUpLfCrnWll = "CGIJLMNcgijlmn3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) & "5DFHKdfhku"
-    'Destination characters whose cells require a wall on the top as well as a wall on the left
-    Const DesBUpRtCrnWll = "CGIJLMNcgijlmn3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) & "5BEHKbehku"
-    'Destination characters whose cells require a wall on the top as well as a wall on the right
 
-    Const DesBRightWll = "5BEHIKLMbehiklmr3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94)
-    'Destination characters whose cells require a wall on the right
-    Const DesBRightUpCrnWll = "BEHIKLMbehiklm3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) & "5CGJNcgjnr"
-    'Destination characters whose cells require a wall on the right as well as a wall on the top
-    Const DesBRightDnCrnWll = "BEHIKLMbehiklm3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) & "5AFGNafgnr"
-    'Destination characters whose cells require a wall on the right as well as a wall on the bottom
 
-    Const DesBDownWll = "AEFGKLNaefgklns3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94)
-    'Destination characters whose cells require a wall on the bottom
-    Const DesBDownLfCrnWll = "AEFGKLNaefgkln3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) & "DHJMdjhms"
-    'Destination characters whose cells require a wall on the bottom as well as a wall on the left
-    Const DesBDownRtCrnWll = "AEFGKLNaefgkln3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) & "BHIMbhims"
-    'Destination characters whose cells require a wall on the bottom as well as a wall on the right
 
 #End Region
 

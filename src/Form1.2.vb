@@ -17,7 +17,9 @@ Partial Public Class Form1
         '+------------------+
         Me.Size = New Size(1280, 960)
         ' Load does not return until the game ends, so the form is shown and focused here to make
-        ' it appear and take key input.
+        ' it appear and take key input. Under Mono, Load runs before the window is mapped and Show
+        ' alone changes nothing, so the form is hidden first.
+        Me.Hide()
         Me.Show()
         Me.Focus()
 

@@ -7,13 +7,6 @@ Imports Microsoft.DirectX.AudioVideoPlayback
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Const SCRTLWIDEEX As Integer = SCRTLWIDE - 1
-    Private Const SCRTLHGTEX As Integer = SCRTLHGT - 1
-    ''' <summary>
-    ''' The tile sheet is addressed as a grid of 64 columns by 32 rows.
-    ''' </summary>
-    Private Const dTX As Single = 1.0! / 64.0!
-    Private Const dTY As Single = 1.0! / 32.0!
 
     Private Sub InitTextures()
         ' The last argument is the color key. Tile sets and the font treat opaque pure green as

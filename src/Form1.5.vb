@@ -9,7 +9,6 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
 
-    Const DARKSIDERMAX As Integer = &H6B
 
     'The "hook" to the Darksiders array is there to hijack colours for bullets.
 

@@ -15,8 +15,6 @@ Partial Public Class Form1
 #Region " Variables and Definitions "
 
 #Region " Constants "
-    Const DARKSIDERMAX As Integer = &H6B
-    Const CHARACTERCOUNT As Integer = &H5A
 
 #End Region
 

@@ -9,23 +9,6 @@ Partial Public Class Form1
 
 #Region "Variables"
 
-    Private Const MM As Integer = MY + 15 'Monster Mines
-    ''' <summary>
-    ''' Last column index of a screen, 39, for zero-based loops over its 40 tiles.
-    ''' </summary>
-    Private Const SCRTLWIDEEX As Integer = SCRTLWIDE - 1
-    ''' <summary>
-    ''' Last row index of a screen, 29, for zero-based loops over its 30 tiles.
-    ''' </summary>
-    Private Const SCRTLHGTEX As Integer = SCRTLHGT - 1
-    ''' <summary>
-    ''' Upper bound, inclusive, of the time-split index, giving 12 entries (0 through 11).
-    ''' </summary>
-    Private Const GY As Integer = 11 + 0
-    ''' <summary>
-    ''' 10 * 9 = 90 spaces.
-    ''' </summary>
-    Private Const CHARACTERCOUNT As Integer = 10 * 9 'Spaces on pages
 
 #End Region
 

@@ -2,9 +2,6 @@ Option Explicit On
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Const Unfreezables As String = "$?!/OQSUVWopqrstuz ABCDEFGHIJKLMNabcdefghijklmn""#9:35•—³º;{–" + ChrW(18) + ChrW(127) + "€" + ChrW(129) + "‚ƒ„…†‡ˆ‰" + ChrW(19) + ChrW(20)
-    Const Anapalmic As String = ":ZzOQSUVWopqrstu ?!/;{|}" + ChrW(18) + "3/?""#_‹Ž’ºš›œ" + ChrW(157) + "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" + ChrW(148) + ChrW(127) + "€" + ChrW(129) + "‚ƒ„…†‡ˆ‰2"
-    Const WaveBlocker As String = "`+Y^š›" + ChrW(157) + "ž´" + ChrW(141) + "1$,()*PRT’ŽŸ¡¦–" + ChrW(148)
 
     Private Sub BulletMovement()
         Dim IX, IY As Integer

@@ -235,14 +235,6 @@ Partial Public Class Form1
     Private Cursorloc As Integer
     Private ControlCursorloc As Integer
 
-    Enum DispModes
-        DisplayText = 0
-        SaveOptionsNo = 1
-        SaveOptionsYes = 2
-        LoadOptionsNo = 3
-        LoadOptionsYes = 4
-        ControlsDisplayed = 5
-    End Enum
 
     Private Filename As String
     Private Dispmode As DispModes
@@ -310,21 +302,9 @@ Partial Public Class Form1
 
     Private Springtime, Summertime, Autumntime, Wintertime As Boolean
 
-    Structure Bullet
-        Dim Loc As Point
-        Dim Dirction As Integer
-        Dim LifeTime As Integer 'The countdown
-        Dim LifeTimeMax As Integer 'The actual
-        Dim Target As Point
-        Dim HighStr As String
-        Dim SGVstr As String
-    End Structure
 
     Private Bullets(9) As Bullet
 
-    Structure Darksider
-        Dim Loc As Point
-    End Structure
 
     Private DarksideIndexHook As Integer
     Private DarksideRange As Integer
