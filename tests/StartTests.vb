@@ -16,4 +16,18 @@ Public Class StartTests
                      Next
                  End Function)
     End Sub
+
+    <Fact>
+    Public Sub ClosingTheWindowEndsTheLoopAndClosesTheProgram()
+        Dim F As New Form1()
+        Using Ticker As New Timer() With {.Interval = 1}
+            AddHandler Ticker.Tick, Sub()
+                                        Ticker.Stop()
+                                        F.Close()
+                                    End Sub
+            Ticker.Start()
+            F.Show()
+        End Using
+        Assert.True(F.IsDisposed)
+    End Sub
 End Class
