@@ -151,8 +151,8 @@ Partial Public Class Form1
             Return
         End If
         ' The tests form a single ElseIf chain, so if two bindings share a key, only the first in
-        ' this order acts. Space, Back and Delete are fixed keys tested after the movement, clear,
-        ' walk and retry bindings.
+        ' this order acts. The fire, change weapon and destroy bindings are tested after the
+        ' movement, clear, walk and retry bindings.
         If e.KeyCode = LeftKey Then
             GoLeft = False
         ElseIf e.KeyCode = UpKey Then
@@ -171,7 +171,7 @@ Partial Public Class Form1
             ' SecTick is reset so the death screen starts its count from zero.
             Dispmode = DispModes.Death
             SecTick = 0
-        ElseIf e.KeyCode = Keys.Space Then
+        ElseIf e.KeyCode = ShootKey Then
             ' The player takes the first of the three bullet slots not in flight. P = 3 means all
             ' three are active, and the press is ignored.
             Dim P As Integer = 0
@@ -209,7 +209,7 @@ Partial Public Class Form1
                     End If
                 End If
             End If
-        ElseIf e.KeyCode = Keys.Back Then
+        ElseIf e.KeyCode = ChangeKey Then
             ' Each branch tests the other weapons in reverse, so the last true test wins. From 1
             ' it picks 2 if owned, else 3, else 0. That is the next owned weapon going up and
             ' wrapping 3 to 0. If no other weapon is owned, WeaponCycler keeps its value.
@@ -253,7 +253,7 @@ Partial Public Class Form1
                 TextTimer = 300
                 SetupFonts()
             End If
-        ElseIf e.KeyCode = Keys.Delete Then
+        ElseIf e.KeyCode = DestroyKey Then
             ' This deactivates all three bullets at once, which frees every slot for the next
             ' shot.
             Bullets(0).Activated = False
