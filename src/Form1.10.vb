@@ -144,11 +144,12 @@ Partial Public Class Form1
         For row = 0 To MY
             For i = 0 To MX
                 ' At most three "&" tiles are recorded, in row-major order, so WindLeft(3) always
-                ' stays -400. Each value is the tile column times 20.
+                ' stays -400. Each value is the tile column times 20. Finding one enables the winds.
                 If windCount < 3 Then
                     If Map(i, row, MapID).Chars(0) = "&"c Then
                         WindLeft(windCount) = i * 20
                         windCount += 1
+                        WindsEnabled = True
                     End If
                 End If
             Next

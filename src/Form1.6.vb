@@ -294,7 +294,7 @@ Partial Public Class Form1
         D9.SetStreamSource(0, MapBfr, 0)
         D9.DrawPrimitives(PrimitiveType.TriangleList, 0, 2542)
 
-        SetupSpriteBuffer()
+        SetupDeathSpriteBuffer()
         D9.SetTexture(0, SpriTx)
         D9.SetStreamSource(0, SpriteBfr, 0)
         D9.DrawPrimitives(PrimitiveType.TriangleList, 0, SpriteVertices \ 3)
