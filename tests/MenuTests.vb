@@ -30,7 +30,7 @@ Public Class MenuTests
 
     <Fact>
     Public Sub TestRunPlaysFromTheStartPositionWithoutSaving()
-        Dim Before As Date = File.GetLastWriteTime(Slot(1))
+        Dim Before() As Date = Enumerable.Range(1, 4).Select(Function(N) File.GetLastWriteTime(Slot(N))).ToArray()
         Game.Run(Iterator Function(G As Game)
                      G.StartTestRun()
                      Assert.Equal(New Point(1168, 876), G.Pt("Self"))
@@ -41,9 +41,7 @@ Public Class MenuTests
                      Assert.Equal(1, G.Int("SFlagFlags"))
                      Assert.Equal("Found SFlag 1!", G.Text())
                  End Function)
-        For I As Integer = 1 To 4
-            Assert.True(File.GetLastWriteTime(Slot(I)) <= Before.AddSeconds(1))
-        Next
+        Assert.Equal(Before, Enumerable.Range(1, 4).Select(Function(N) File.GetLastWriteTime(Slot(N))).ToArray())
     End Sub
 
     <Fact>
