@@ -30,8 +30,9 @@ Public Class MenuTests
 
     <Fact>
     Public Sub TestRunPlaysFromTheStartPositionWithoutSaving()
-        Dim Before() As Date = Enumerable.Range(1, 4).Select(Function(N) File.GetLastWriteTime(Slot(N))).ToArray()
+        Dim Before() As Date = Nothing
         Game.Run(Iterator Function(G As Game)
+                     Before = Enumerable.Range(1, 4).Select(Function(N) File.GetLastWriteTime(Slot(N))).ToArray()
                      G.StartTestRun()
                      Assert.Equal(New Point(1168, 876), G.Pt("Self"))
                      G.Map()(60, 44, 0) = "!SFlag 1"
