@@ -103,6 +103,15 @@ Friend Class Game
         Return [Get]("Dispmode").ToString()
     End Function
 
+    ''' <summary>The ten bullet slots: 0 to 2 the player's, 3 to 9 the enemies'.</summary>
+    Public Function Shots() As Form1.Bullet()
+        Return CType([Get]("Bullets"), Form1.Bullet())
+    End Function
+
+    Public Function Enemies() As Form1.Darksider()
+        Return CType([Get]("Darksiders"), Form1.Darksider())
+    End Function
+
     ''' <summary>The cells of every map, by column, row and map; changes write through.</summary>
     Public Function Map() As String(,,)
         Return CType([Get]("Map"), String(,,))

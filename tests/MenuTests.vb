@@ -114,7 +114,7 @@ Public Class MenuTests
                          G.Set("HasExtinguisher", True)
                          G.Set("HasNapalm", True)
                          G.Press(Keys.Space)
-                         Dim Shots() As Form1.Bullet = CType(G.Get("Bullets"), Form1.Bullet())
+                         Dim Shots() As Form1.Bullet = G.Shots()
                          Assert.False(Shots(0).Activated)
                          G.Press(Keys.F)
                          Assert.True(Shots(0).Activated)

@@ -182,7 +182,7 @@ Public Class PlayTests
     Public Sub FiringTakesTheThreePlayerSlotsWithTheEquippedWeapon()
         Game.Run(Iterator Function(G As Game)
                      G.StartTestRun()
-                     Dim Shots() As Form1.Bullet = CType(G.Get("Bullets"), Form1.Bullet())
+                     Dim Shots() As Form1.Bullet = G.Shots()
                      G.Press(Keys.Space)
                      Assert.False(Shots(0).Activated)
                      G.Set("HasShockWave", True)
@@ -208,7 +208,7 @@ Public Class PlayTests
         Game.Run(Iterator Function(G As Game)
                      G.StartTestRun()
                      Dim M As String(,,) = G.Map()
-                     Dim Shots() As Form1.Bullet = CType(G.Get("Bullets"), Form1.Bullet())
+                     Dim Shots() As Form1.Bullet = G.Shots()
                      M(25, 10, 0) = "0" : M(27, 10, 0) = "^"
                      M(30, 14, 0) = "`"
                      M(30, 18, 0) = "`"
@@ -237,7 +237,7 @@ Public Class PlayTests
     Public Sub BouncersTurnBullets()
         Game.Run(Iterator Function(G As Game)
                      G.StartTestRun()
-                     Dim Shots() As Form1.Bullet = CType(G.Get("Bullets"), Form1.Bullet())
+                     Dim Shots() As Form1.Bullet = G.Shots()
                      G.Map()(30, 10, 0) = "_"
                      G.Map()(30, 14, 0) = "@"
                      Shots(3) = New Form1.Bullet(400, 200, 10800, Form1.Direction.East, Form1.BulletElement.Extinguisher, True)
@@ -254,8 +254,8 @@ Public Class PlayTests
     Public Sub BulletsKillDarksidersAndThePlayer()
         Game.Run(Iterator Function(G As Game)
                      G.StartTestRun()
-                     Dim Shots() As Form1.Bullet = CType(G.Get("Bullets"), Form1.Bullet())
-                     Dim Enemies() As Form1.Darksider = CType(G.Get("Darksiders"), Form1.Darksider())
+                     Dim Shots() As Form1.Bullet = G.Shots()
+                     Dim Enemies() As Form1.Darksider = G.Enemies()
                      Enemies(0) = New Form1.Darksider(30, 10, 0, "E"c, 0)
                      Shots(3) = New Form1.Bullet(400, 200, 10800, Form1.Direction.East, Form1.BulletElement.Shockwave, True)
                      Do While Enemies(0).Activated
@@ -471,8 +471,8 @@ Public Class PlayTests
     Public Sub DarksidersTurnMoveAndShootByTheirLevel()
         Game.Run(Iterator Function(G As Game)
                      G.StartTestRun()
-                     Dim Enemies() As Form1.Darksider = CType(G.Get("Darksiders"), Form1.Darksider())
-                     Dim Shots() As Form1.Bullet = CType(G.Get("Bullets"), Form1.Bullet())
+                     Dim Enemies() As Form1.Darksider = G.Enemies()
+                     Dim Shots() As Form1.Bullet = G.Shots()
                      ' The player stands at (1168, 876); each enemy is put where its level shows.
                      For Level As Integer = 0 To 4
                          For I As Integer = 3 To 9

@@ -105,7 +105,7 @@ Public Class SoundTests
                      G.Call("Detonate", 30, 30)
                      Assert.True(Buffers(S)(1).Status.Playing)
                      G.Map()(30, 10, 0) = "^"
-                     Dim Shots() As Form1.Bullet = CType(G.Get("Bullets"), Form1.Bullet())
+                     Dim Shots() As Form1.Bullet = G.Shots()
                      Shots(3) = New Form1.Bullet(540, 200, 10800, Form1.Direction.East, Form1.BulletElement.Extinguisher, True)
                      Do Until G.Map()(30, 10, 0) = "%"
                          Yield 0
