@@ -511,6 +511,7 @@ Partial Public Class Form1
                         CusText(0) = "Congratulations on reaching the end, but there are SFlags out there."
                         CusLines = 1
                         TextTimer = 100
+                        SetupFonts()
                     End If
                 ElseIf SecTick = 1300 Then
                     ' At 1300 the roll ends and regular play resumes.

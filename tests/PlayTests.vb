@@ -529,11 +529,25 @@ Public Class PlayTests
                      CType(G.Get("WorldMapIndex"), Integer(,))(7, 5) = 104
                      G.Call("MapApplyProperties")
                      Assert.Equal(104, G.Int("MapID"))
-                     G.Set("SFlagFlags", 4095)
+                     G.Set("SFlagFlags", 4094)
                      WalkOnto(G, " ", 104)
                      Yield 1
                      G.Release(Keys.Right)
                      Assert.Equal("FlagRoll", G.Mode())
+                     ' Fifty ticks after its name, an owned flag marks its tile; a missing one does not.
+                     G.Set("SecTick", 49)
+                     Yield 2
+                     Assert.NotEqual("'", G.Map()(41, 65, 104))
+                     G.Set("SecTick", 149)
+                     Yield 2
+                     Assert.Equal("'", G.Map()(45, 65, 104))
+                     G.Set("SecTick", 1199)
+                     Yield 2
+                     Assert.Equal("Congratulations on reaching the end, but there are SFlags out there.", G.Text())
+                     ' The message is drawn: its "C" (67) is in row 4 of the font sheet.
+                     Dim Text = CType(CType(G.Get("TextBfr"), VertexBuffer).Lock(0, LockFlags.None), CustomVertex.TransformedColoredTextured())
+                     Assert.Equal(4 / 8, Text(0).Tv, 3)
+                     G.Set("SFlagFlags", 4095)
                      G.Set("SecTick", 1199)
                      Yield 2
                      Assert.Equal("You are the winner.", G.Text())
