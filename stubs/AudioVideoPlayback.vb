@@ -1,7 +1,6 @@
 ' Stand-in for Managed DirectX's AudioVideoPlayback, which Linux lacks. It holds only the members
 ' that the game calls. Audio needs its file to exist, as the real one does, and keeps its play
 ' state, position and volume; nothing is decoded and no sound is played.
-Imports System.IO
 
 Namespace Microsoft.DirectX.AudioVideoPlayback
     Public Class Audio

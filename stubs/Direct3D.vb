@@ -1,8 +1,6 @@
 ' Stand-in for Managed DirectX's Direct3D, which Linux lacks. It holds only the types and members
 ' that the game calls. Nothing is rendered: Present fills the window with the colour last passed to
 ' Clear and waits for the next 1/60-second step, as a real present waits for the display.
-Imports System.IO
-Imports System.Threading
 
 Namespace Microsoft.DirectX
     Public Structure Matrix

@@ -1,7 +1,6 @@
 ' Stand-in for Managed DirectX's DirectSound, which Linux lacks. It holds only the types and members
 ' that the game calls. A buffer needs its file to exist, as the real one does, and keeps its volume,
 ' position and play state; nothing is decoded and no sound is played.
-Imports System.IO
 
 Namespace Microsoft.DirectX.DirectSound
     Public Enum CooperativeLevel

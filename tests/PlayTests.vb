@@ -1,5 +1,3 @@
-Imports Microsoft.DirectX.Direct3D
-
 ''' <summary>
 ''' Play in a test run on the blank map 0. The player starts at (1168, 876), on tiles 58 and 59 of
 ''' rows 43 and 44; a test sets the cells it needs.

@@ -1,7 +1,3 @@
-Imports System.Reflection
-Imports Microsoft.DirectX.AudioVideoPlayback
-Imports Microsoft.DirectX.DirectSound
-
 Public Class SoundTests
     Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
     Private Shared ReadOnly Wave As String = Path.Combine(Game.Dir, "files", "wheeze.wav")
