@@ -2,15 +2,15 @@
 
 ''' <summary>
 ''' Starts the real program as its Sub Main does (New Form1, Show, which runs Form1_Load's loop) and
-''' drives it from a WinForms Timer inside that loop. The script yields how many timer ticks, about
-''' one a frame, to wait before it goes on; when it ends, Escape closes the program.
+''' drives it from a WinForms Timer inside that loop. The script yields how many frames to wait
+''' before it goes on; when it ends, Escape closes the program.
 ''' </summary>
 Friend Class Game
     Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
     Public ReadOnly Form As New Form1()
     Public Shared ReadOnly Dir As String = Application.StartupPath
     Private Steps As IEnumerator(Of Integer)
-    Private Waiting, Ticks As Integer
+    Private Waiting, Ticks, LastTick As Integer
     Private Failure As ExceptionDispatchInfo
 
     Public Shared Sub Run(ByVal Script As Func(Of Game, IEnumerable(Of Integer)))
@@ -33,6 +33,9 @@ Friend Class Game
     ''' <summary>Goes on with the script once its wait is over; False when it has ended.</summary>
     Private Function NextStep() As Boolean
         Try
+            ' The timer may fire more than once between two frames; only a new frame counts.
+            If Int("Tick") = LastTick Then Return True
+            LastTick = Int("Tick")
             Ticks += 1
             If Ticks > 3600 Then Throw New TimeoutException("The script ran over a minute.")
             If Waiting > 0 Then
