@@ -21,8 +21,6 @@ Namespace Microsoft.DirectX.Direct3D
     End Enum
 
     Public Enum Cull
-        None = 1
-        Clockwise = 2
         CounterClockwise = 3
     End Enum
 

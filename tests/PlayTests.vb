@@ -352,7 +352,6 @@ Public Class PlayTests
                          Yield 0
                      Loop
                      G.Set("HasJumpBoots", True)
-                     G.Map()(59, 44, 0) = "0"
                      WalkOnto(G, ";")
                      G.Map()(59, 44, 0) = "0"
                      Yield 1
@@ -480,9 +479,10 @@ Public Class PlayTests
                              Case 0, 2 : Enemies(0) = New Form1.Darksider(50, 44, 0, "E"c, Level)
                              Case 1 : Enemies(0) = New Form1.Darksider(50, 43, 0, "E"c, Level)
                              Case 3 : Enemies(0) = New Form1.Darksider(55, 40, 0, "E"c, Level)
-                             Case 4 : Enemies(0) = New Form1.Darksider(50, 43, 0, "E"c, Level)
+                             Case 4
+                                 Enemies(0) = New Form1.Darksider(50, 43, 0, "E"c, Level)
+                                 Enemies(0).Y = 876
                          End Select
-                         Enemies(0).Y = If(Level = 4, 876, Enemies(0).Y)
                          Dim From As Point = New Point(Enemies(0).X, Enemies(0).Y)
                          G.Set("Tick", 0)
                          Do Until Shots.Skip(3).Any(Function(B) B.Activated AndAlso Not B.UsedBySelf)
@@ -496,7 +496,6 @@ Public Class PlayTests
                              Case Else : Assert.Equal(From, New Point(Enemies(0).X, Enemies(0).Y))
                          End Select
                      Next
-                     Enemies(0).Activated = False
                  End Function)
     End Sub
 
