@@ -125,10 +125,10 @@ Partial Public Class Form1
         i = 0
         ' Assumes Darksiders is sorted by MI in ascending order. The scan stops at the first entry
         ' whose MI is not below MapID, and the hook is set only if that entry is on this map.
-        Do While i <> DARKSIDERMAX AndAlso Darksiders(i).MI < MapID
+        Do While i <= DARKSIDERMAX AndAlso Darksiders(i).MI < MapID
             i += 1
         Loop
-        If i = DARKSIDERMAX Then
+        If i > DARKSIDERMAX Then
             DarksideIndexHook = -1
         ElseIf Darksiders(i).MI = MapID Then
             DarksideIndexHook = i

@@ -273,7 +273,7 @@ Partial Public Class Form1
             ' Walks Darksiders from the hook for as long as MI does not exceed MapID. This assumes
             ' the array is sorted by MI ascending and this map's entries start at
             ' DarksideIndexHook; any entry past the hook with a lower MI would still be drawn.
-            Do Until j > DARKSIDERMAX Or Darksiders(j).MI > MapID
+            Do Until j > DARKSIDERMAX OrElse Darksiders(j).MI > MapID
                 If Darksiders(j).Activated Then
                     ' Drxn picks the column; rows 2/16 to 4/16 hold the Darksider frames, and the
                     ' quad spans a full 20-unit tile.

@@ -503,7 +503,14 @@ Public Class PlayTests
     Public Sub DeathFadesTheSpritesReloadsDirtyMapsAndResumesAtTheSavePoint()
         Game.Run(Iterator Function(G As Game)
                      G.StartTestRun()
+                     ' The last entry of the enemy list, alone on this map, is found and drawn.
+                     Dim Enemies() As Form1.Darksider = G.Enemies()
+                     For I As Integer = 0 To 106
+                         Enemies(I).MI = -1
+                     Next
+                     Enemies(107) = New Form1.Darksider(10, 10, 0, "E"c, 0)
                      G.Call("MapApplyProperties")
+                     Assert.Equal(107, G.Int("DarksideIndexHook"))
                      G.Map()(30, 30, 0) = "3"
                      G.Set("SavePointSelf", New Point(400, 400))
                      G.Press(Keys.R)
