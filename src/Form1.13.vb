@@ -79,8 +79,8 @@ Partial Public Class Form1
                 If ControlCursorloc < 4 Then
                     ' The slot file is copied to Deleted.qls before SaveGame is called on the same
                     ' path, so its earlier contents are kept there. Each delete overwrites the
-                    ' previous Deleted.qls. File.Copy throws if the slot file does not exist.
-                    System.IO.File.Copy(Application.StartupPath & "\S" & (ControlCursorloc + 1) & ".qls", Application.StartupPath & "\Deleted.qls", True)
+                    ' previous Deleted.qls. A slot without a file has nothing to keep.
+                    If System.IO.File.Exists(Application.StartupPath & "\S" & (ControlCursorloc + 1) & ".qls") Then System.IO.File.Copy(Application.StartupPath & "\S" & (ControlCursorloc + 1) & ".qls", Application.StartupPath & "\Deleted.qls", True)
                     SaveGame(Application.StartupPath & "\S" & (ControlCursorloc + 1) & ".qls")
                 End If
             End If

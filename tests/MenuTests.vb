@@ -76,6 +76,9 @@ Public Class MenuTests
         Game.Run(Iterator Function(G As Game)
                      G.Press(Keys.Down, Keys.Enter, Keys.Down, Keys.Down, Keys.Delete)
                      Assert.Equal("ContinueScreen", G.Mode())
+                     ' A slot without a file is written fresh; Deleted.qls keeps the last copy.
+                     File.Delete(Slot(3))
+                     G.Press(Keys.Delete)
                      Yield 1
                  End Function)
         Assert.Equal("an old save", File.ReadAllText(Path.Combine(Game.Dir, "Deleted.qls")))
