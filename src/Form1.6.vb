@@ -63,6 +63,8 @@ Partial Public Class Form1
         ' lock and the Unlock below.
         Dim RegBFR As System.Array = TextBfr.Lock(0, 0)
         Dim Verts() As CustomVertex.TransformedColoredTextured = RegBFR
+        ' The lines to draw are emptied first, so nothing of a longer text before stays in them.
+        Array.Clear(Verts, 0, 540 * CusLines)
         Dim Ch As CustomVertex.TransformedColoredTextured
 
         Dim C, CX, CY As Integer
@@ -240,7 +242,7 @@ Partial Public Class Form1
 
         If TextTimer > 0 Then
             D9.SetStreamSource(0, TextBfr, 0)
-            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 2)
+            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 1)
         End If
 
         D9.EndScene()
@@ -274,7 +276,7 @@ Partial Public Class Form1
 
         If TextTimer > 0 Then
             D9.SetStreamSource(0, TextBfr, 0)
-            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 2)
+            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 1)
         End If
 
         D9.EndScene()
@@ -306,7 +308,7 @@ Partial Public Class Form1
 
         If TextTimer > 0 Then
             D9.SetStreamSource(0, TextBfr, 0)
-            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 2)
+            D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 1)
         End If
 
         D9.EndScene()
@@ -333,7 +335,7 @@ Partial Public Class Form1
 
         ' The menu draws its text every frame, whatever TextTimer holds.
         D9.SetStreamSource(0, TextBfr, 0)
-        D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 2)    'Text
+        D9.DrawPrimitives(PrimitiveType.TriangleList, 0, (CusLines * CHARACTERCOUNT) << 1)    'Text
 
         D9.EndScene()
 

@@ -583,6 +583,13 @@ Public Class PlayTests
                      ' "-" (45) of the title sits at column 13, row 2 of the 16 x 8 font sheet.
                      Assert.Equal(13 / 16, Text(6 * 8).Tu, 3)
                      Assert.Equal(2 / 8, Text(6 * 8).Tv, 3)
+                     ' Back from the load screen, whose title is longer, the menu's holds nothing more.
+                     G.Press(Keys.Down, Keys.Enter)
+                     Yield 1
+                     G.Set("ControlCursorloc", 4)
+                     G.Press(Keys.Enter, Keys.Up)
+                     Yield 1
+                     Assert.Equal(New CustomVertex.TransformedColoredTextured(), Text(6 * 30))
                      G.StartTestRun()
                      G.Set("HasDepth", True)
                      G.Set("DepthMark", 24)
