@@ -62,6 +62,7 @@ Partial Public Class Form1
                 ' diagonal, so vertices 4 and 5 copy 2 and 1.
                 MapVs(i + 4) = MapVs(i + 2)
                 MapVs(i + 5) = MapVs(i + 1)
+                i += 6
             Case 1  'Scroll up: Self's screen position constant, scroll position changes:
                 MapVs(i) = New CustomVertex.TransformedColoredTextured( _
                 (Self.X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
@@ -85,6 +86,7 @@ Partial Public Class Form1
                 (SDir + 1) / 16, 0.125)
                 MapVs(i + 4) = MapVs(i + 2)
                 MapVs(i + 5) = MapVs(i + 1)
+                i += 6
             Case 2  'Scroll right: 
                 MapVs(i) = New CustomVertex.TransformedColoredTextured( _
                 (Self.X - Ito.X) * TileStrideX / 20 - (Pyramid.X + SecTick) * TileStrideX, _
@@ -108,6 +110,7 @@ Partial Public Class Form1
                 (SDir + 1) / 16, 0.125)
                 MapVs(i + 4) = MapVs(i + 2)
                 MapVs(i + 5) = MapVs(i + 1)
+                i += 6
             Case 3 'Scroll down:
                 MapVs(i) = New CustomVertex.TransformedColoredTextured( _
                 (Self.X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
@@ -131,6 +134,7 @@ Partial Public Class Form1
                 (SDir + 1) / 16, 0.125)
                 MapVs(i + 4) = MapVs(i + 2)
                 MapVs(i + 5) = MapVs(i + 1)
+                i += 6
         End Select
         SpriteVertices = i
         SpriteBfr.Unlock()

@@ -608,6 +608,7 @@ Public Class PlayTests
                      G.Set("SecTick", 1)
                      G.Set("ScrollDir", 3)
                      Yield 1
+                     Assert.Equal(6, G.Int("SpriteVertices"))
                      G.Set("Dispmode", Form1.DispModes.Death)
                      G.Set("SecTick", 2)
                      Yield 1
