@@ -36,9 +36,10 @@ Public Class Sonic3
     Public Mfn As String = String.Empty
 
     Public Sub PlayWave(ByVal Filename As String, ByVal Trxnum As Integer, ByVal PlayBool As Boolean)
-        ' A new buffer is built on every call and replaces whatever was in the slot. Trxnum must
-        ' lie within the array sized by the constructor.
+        ' A new buffer is built on every call, replaces whatever was in the slot and takes the
+        ' wave volume. Trxnum must lie within the array sized by the constructor.
         Trx(Trxnum) = New Microsoft.DirectX.DirectSound.SecondaryBuffer(Filename, DS)
+        SetWaveVolume(WaveVol)
         If PlayBool Then
             Trx(Trxnum).Play(0, BufferPlayFlags.Default)
         End If
@@ -59,6 +60,7 @@ Public Class Sonic3
 
     Public Sub PlayWaveLoop(ByVal Filename As String, ByVal Trxnum As Integer, ByVal PlayBool As Boolean)
         Trx(Trxnum) = New Microsoft.DirectX.DirectSound.SecondaryBuffer(Filename, DS)
+        SetWaveVolume(WaveVol)
         If PlayBool Then
             Trx(Trxnum).Play(0, BufferPlayFlags.Looping)
         End If

@@ -34,6 +34,8 @@ Public Class SoundTests
         Assert.Equal(0, Buffers(S)(0).PlayPosition)
         S.PlayWaveLoop(Wave, 1, True)
         Assert.True(Buffers(S)(1).Status.Looping)
+        ' Buffers loaded from a file take the wave volume, 80%.
+        Assert.Equal({-2000, -2000}, {Buffers(S)(0).Volume, Buffers(S)(1).Volume})
         S.StopWave(1)
         Assert.False(Buffers(S)(1).Status.Playing)
         S.PlayWaveLoop(1, True)
