@@ -36,8 +36,10 @@ Public Class Sonic3
     Public Mfn As String = String.Empty
 
     Public Sub PlayWave(ByVal Filename As String, ByVal Trxnum As Integer, ByVal PlayBool As Boolean)
-        ' A new buffer is built on every call, replaces whatever was in the slot and takes the
-        ' wave volume. Trxnum must lie within the array sized by the constructor.
+        ' A new buffer is built on every call and replaces whatever was in the slot, which is
+        ' disposed, and takes the wave volume. Trxnum must lie within the array sized by the
+        ' constructor.
+        If Trx(Trxnum) IsNot Nothing Then Trx(Trxnum).Dispose()
         Trx(Trxnum) = New Microsoft.DirectX.DirectSound.SecondaryBuffer(Filename, DS)
         SetWaveVolume(WaveVol)
         If PlayBool Then
@@ -59,6 +61,7 @@ Public Class Sonic3
     End Sub
 
     Public Sub PlayWaveLoop(ByVal Filename As String, ByVal Trxnum As Integer, ByVal PlayBool As Boolean)
+        If Trx(Trxnum) IsNot Nothing Then Trx(Trxnum).Dispose()
         Trx(Trxnum) = New Microsoft.DirectX.DirectSound.SecondaryBuffer(Filename, DS)
         SetWaveVolume(WaveVol)
         If PlayBool Then
