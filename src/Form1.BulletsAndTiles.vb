@@ -179,7 +179,7 @@ Partial Public Class Form1
                                                             ' Tick + Z radians.
                                                             StarVelocity(Z) = New PointF(Math.Cos(Tick + Z), Math.Sin(Tick + Z))
                                                         Next
-                                                        StarTimer = CHARACTERCOUNT
+                                                        StarTimer = 90
                                                     End If
                                                 End If
                                             End If
@@ -597,11 +597,10 @@ Partial Public Class Form1
             SDir = 0
         End If
         Select Case MapID
-            ' SCRTLHGTEX is 29, CHARLINECOUNT is 35 and SCRTLWIDE is 40. Maps 25, 26, 29 and 35
-            ' therefore drop to SGV Y + 1, while map 40 and maps 84 to 93 go to Y - 1.
-            Case 25, 26, SCRTLHGTEX, CHARLINECOUNT
+            ' Maps 25, 26, 29 and 35 drop to SGV Y + 1, while map 40 and maps 84 to 93 go to Y - 1.
+            Case 25, 26, 29, 35
                 SGV.Offset(0, 1) : MapApplyProperties()
-            Case SCRTLWIDE
+            Case 40
                 SGV.Offset(0, -1) : MapApplyProperties()
             Case 84 To 93
                 SGV.Offset(0, -1) : MapApplyProperties()

@@ -60,8 +60,8 @@ Partial Public Class Form1
         'Init location
         Self = New Point(1168, 876)
         SGV = New Point(7, 5)
-        Pyramid.X = SCRTLHGT
-        Pyramid.Y = CHARLINECOUNT
+        Pyramid.X = 30
+        Pyramid.Y = 35
         MapID = 0
         ' The save point starts at the start position, so a death before any save returns here.
         SavePointSelf = Self
@@ -143,9 +143,9 @@ Partial Public Class Form1
                         ' The nine stars are 50 apart and turn a quarter unit per tick. For i = 2
                         ' at Tick 400 this gives 100 + 0.25 * 40 = 110.
                         SAng(i) = 50 * i + 0.25F * (Tick Mod 360)
-                        ' StarTimer drops once per star, so nine per frame. A timer set to
-                        ' CHARACTERCOUNT lasts about CHARACTERCOUNT / 9 frames and may end below
-                        ' zero, which the > 0 test still treats as finished.
+                        ' StarTimer drops once per star, so nine per frame. A timer set to 90 lasts
+                        ' about 90 / 9 frames and may end below zero, which the > 0 test still
+                        ' treats as finished.
                         StarTimer -= 1
                     Next
                 End If
@@ -178,9 +178,9 @@ Partial Public Class Form1
                     CusText(4) = "        * CONTROLS"
                 End If
 
-                ' Menus reset Tick once it passes SCRTLWIDE, so it stays small while waiting at a
+                ' Menus reset Tick once it passes 40, so it stays small while waiting at a
                 ' menu.
-                If Tick > SCRTLWIDE Then Tick = 0
+                If Tick > 40 Then Tick = 0
                 CusLines = 5
                 SetupFonts()
                 RenderMenu(curframe)
@@ -196,13 +196,13 @@ Partial Public Class Form1
                 CusText(8) = "  FIRE " & ShootKey.ToString
                 CusText(9) = "  CHANGE WEAPON " & ChangeKey.ToString
                 CusText(10) = "  DESTROY BULLETS " & DestroyKey.ToString
-                CusText(GY) = "  < BACK TO MAIN MENU"
+                CusText(11) = "  < BACK TO MAIN MENU"
                 ' Rows 0 and 1 are the title and a blank, so entry n is row n + 2. The cursor
                 ' replaces the leading space of that row. Substring(1) throws on an empty row, so
                 ' ControlCursorloc must only point at filled rows.
                 CusText(ControlCursorloc + 2) = "*" & CusText(ControlCursorloc + 2).Substring(1)
 
-                If Tick > SCRTLWIDE Then Tick = 0
+                If Tick > 40 Then Tick = 0
                 CusLines = 12
                 SetupFonts()
                 RenderMenu(curframe)
@@ -219,7 +219,7 @@ Partial Public Class Form1
                 ' are the save slots, and entry 4 is the back line at row 6.
                 CusText(ControlCursorloc + 2) = "*" & CusText(ControlCursorloc + 2).Substring(1)
 
-                If Tick > SCRTLWIDE Then Tick = 0
+                If Tick > 40 Then Tick = 0
                 CusLines = 7
                 SetupFonts()
                 RenderMenu(curframe)
@@ -252,7 +252,7 @@ Partial Public Class Form1
                         ' frame along it.
                         StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf Dispmode = DispModes.Scroll Then
                 ' On the first scroll frame SGV moves one screen in ScrollDir: 0 left, 1 up, 2
@@ -332,7 +332,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(41 * 20, 65 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 100 Then
                     CusText(0) = "SFlag 2 of Port Grier Mines"
@@ -347,7 +347,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(45 * 20, 65 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 200 Then
                     CusText(0) = "SFlag 3 of Wallway Mines Pyrometric Range"
@@ -362,7 +362,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(49 * 20, 65 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 300 Then
                     CusText(0) = "SFlag 4 of Mount Njabroq Crevasse"
@@ -377,7 +377,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(53 * 20, 65 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 400 Then
                     CusText(0) = "SFlag 5 of Lake Hexadiemme Transflow"
@@ -392,7 +392,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(41 * 20, 68 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 500 Then
                     CusText(0) = "SFlag 6 of Coineque di Pyreth Swamp"
@@ -407,7 +407,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(45 * 20, 68 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 600 Then
                     CusText(0) = "SFlag 7 of Sharnell Mountain Base"
@@ -422,7 +422,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(49 * 20, 68 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 700 Then
                     CusText(0) = "SFlag 8 of Bundirec Grassland Fortress"
@@ -430,14 +430,14 @@ Partial Public Class Form1
                     TextTimer = 100
                     SetupFonts()
                 ElseIf SecTick = 750 Then
-                    If SFlagFlags And TOGGLEXYRATE Then
+                    If SFlagFlags And 128 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(53, 68, MM) = "'"
                         For i As Integer = 0 To 8
                             StarSplash(i) = New PointF(53 * 20, 68 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 800 Then
                     CusText(0) = "SFlag 9 of Hiacojira Southeast Park"
@@ -452,7 +452,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(41 * 20, 71 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 900 Then
                     CusText(0) = "SFlag 10 of Greight-Joye Shipping and Receiving"
@@ -467,7 +467,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(53 * 20, 71 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 1000 Then
                     CusText(0) = "SFlag 11 of Nickel Desert Island Main Tower"
@@ -482,7 +482,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(41 * 20, 74 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 1100 Then
                     CusText(0) = "SFlag 12 of Amazing Cavern"
@@ -497,7 +497,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(53 * 20, 74 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 1200 Then
                     ' Only when every bit matches FULLSFLAGS is the winning line shown. Any
@@ -546,7 +546,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(95 * 20, 40 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 100 Then
                     CusText(0) = "Springtime in the swamp"
@@ -561,7 +561,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(102 * 20, 40 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 200 Then
                     CusText(0) = "Summertime in Hiacojira"
@@ -576,7 +576,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(95 * 20, 46 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 300 Then
                     CusText(0) = "Autumntime from the Island Towers"
@@ -591,7 +591,7 @@ Partial Public Class Form1
                             StarSplash(i) = New PointF(102 * 20, 46 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
-                        StarTimer = CHARACTERCOUNT
+                        StarTimer = 90
                     End If
                 ElseIf SecTick = 400 Then
                     ' The fanfare needs all four seasons restored.

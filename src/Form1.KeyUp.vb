@@ -17,10 +17,10 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub Form1_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
 
-        ' The menu cursor runs from 0 to 2. SCRTLWIDE moves it down, and both ends clamp rather
-        ' than wrap.
+        ' The menu cursor runs from 0 to 2. Down moves it down, and both ends clamp rather than
+        ' wrap.
         If Dispmode = DispModes.MainMenu Then
-            If e.KeyCode = SCRTLWIDE Then
+            If e.KeyCode = Keys.Down Then
                 Cursorloc += 1
                 If Cursorloc >= 3 Then Cursorloc = 2
                 Return
@@ -30,7 +30,7 @@ Partial Public Class Form1
                 If Cursorloc < 0 Then Cursorloc = 0
                 Return
             End If
-            If e.KeyCode = Keys.Enter OrElse e.KeyCode = SCRTLWIDEEX Then
+            If e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Right Then
                 If Cursorloc = 0 Then
                     Dispmode = DispModes.Regular
                     Tick = 0
@@ -52,7 +52,7 @@ Partial Public Class Form1
         End If
         ' Rows 0 to 3 are save slots and row 4 returns to the menu.
         If Dispmode = DispModes.ContinueScreen Then
-            If e.KeyCode = SCRTLWIDE Then
+            If e.KeyCode = Keys.Down Then
                 ControlCursorloc += 1
                 If ControlCursorloc >= 5 Then ControlCursorloc = 4
                 Return
@@ -62,7 +62,7 @@ Partial Public Class Form1
                 If ControlCursorloc < 0 Then ControlCursorloc = 0
                 Return
             End If
-            If e.KeyCode = Keys.Enter OrElse e.KeyCode = SCRTLWIDEEX Then
+            If e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Right Then
                 If ControlCursorloc = 4 Then
                     Dispmode = DispModes.MainMenu
                 Else
@@ -111,7 +111,7 @@ Partial Public Class Form1
                 ModifyKey = False
                 Return
             End If
-            If e.KeyCode = SCRTLWIDE Then
+            If e.KeyCode = Keys.Down Then
                 ControlCursorloc += 1
                 If ControlCursorloc >= 10 Then ControlCursorloc = 9
                 Return
@@ -138,8 +138,8 @@ Partial Public Class Form1
                 If UpKey = Keys.W Then
                     UpKey = Keys.Up
                     LeftKey = Keys.Left
-                    RightKey = SCRTLWIDEEX
-                    DownKey = SCRTLWIDE
+                    RightKey = Keys.Right
+                    DownKey = Keys.Down
                 Else
                     UpKey = Keys.W
                     LeftKey = Keys.A
@@ -277,7 +277,7 @@ Partial Public Class Form1
                     ADJ &= (P + 1).ToString & " "
                 End If
                 P += 1
-            Loop While P <= GY
+            Loop While P <= 11
             CusText(4) = "SFlags: " & ADJ
 
             If Wintertime Then
@@ -359,7 +359,7 @@ Partial Public Class Form1
                     CusText(7 + (P \ 3)) = CusText(7 + (P \ 3)) & "SF " & (P + 1).ToString & ": " & ((TimeSplits(P) \ 216000) Mod 60).ToString("00") & ":" & ((TimeSplits(P) \ 3600) Mod 60).ToString("00") & ":" & ((TimeSplits(P) \ 60) Mod 60).ToString("00") & " "
                 End If
                 P += 1
-            Loop While P <= GY
+            Loop While P <= 11
             If HasRaft Then
                 If HasJumpBoots Then
                     CusText(5) = "I am holding a raft and jump boots."
@@ -373,7 +373,7 @@ Partial Public Class Form1
                     CusText(5) = ""
                 End If
             End If
-            CusLines = GY
+            CusLines = 11
             TextTimer = 300
             SetupFonts()
         ElseIf e.KeyCode = InteractKey Then

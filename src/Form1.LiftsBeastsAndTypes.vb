@@ -239,7 +239,7 @@ Partial Public Class Form1
                 Beasts(1).Y = 1320 + (100 * HexagonWave(Tick / 48))
             Case 32
                 BeastSet = 4
-                Beasts(0).X = DBORDER
+                Beasts(0).X = 1780
                 Beasts(0).Y = 500 + (240 * TripointWave(GoBeast / 60))
                 Beasts(1).X = 1100
                 Beasts(1).Y = 460 + (120 * HexagonWave(Tick / 48))

@@ -67,9 +67,9 @@ Partial Public Class Form1
         ' than restarting.
         Tick = Integer.Parse(Str)
 
-        ' Reads GY + 1 = 12 splits (indexes 0 to 11), so TimeSplits must already hold at least 12
+        ' Reads 12 splits (indexes 0 to 11), so TimeSplits must already hold at least 12
         ' elements.
-        For I = 0 To GY
+        For I = 0 To 11
             Str = SR.ReadLine()
             TimeSplits(I) = Integer.Parse(Str)
         Next

@@ -71,10 +71,10 @@ Partial Public Class Form1
         Dim Sh As Integer
 
         ' Each line takes 540 vertices: 90 characters (CHARACTERCOUNT) times 6 vertices. C stops
-        ' at MY (89), so longer lines are cut at 90 characters and never spill into the next
+        ' at CHARACTERCOUNT - 1 (89), so longer lines are cut at 90 characters and never spill into the next
         ' line's slots.
         For Sh = 0 To CusLines - 1
-            For C = 0 To Math.Min(MY, CusText(Sh).Length - 1)
+            For C = 0 To Math.Min(CHARACTERCOUNT - 1, CusText(Sh).Length - 1)
                 ' The font texture is a grid of 16 columns by 8 rows, indexed by character code.
                 ' For 'A' (65), CY = 4 and CX = 1, which gives u = 1/16 and v = 4/8. F1 and F2 are
                 ' one cell's width and height. Codes of 128 and above fall below the texture's

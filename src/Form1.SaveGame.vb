@@ -57,10 +57,10 @@ Partial Public Class Form1
             MyStream.WriteLine(Score.ToString)
             MyStream.WriteLine(Tick.ToString)
 
-            ' GY is 11 and the loop bound is inclusive, so 12 splits are written, for indices 0
+            ' The loop bound is inclusive, so 12 splits are written, for indices 0
             ' through 11. TimeSplits needs at least 12 elements or this throws partway through the
             ' file.
-            For X = 0 To GY
+            For X = 0 To 11
                 MyStream.WriteLine(TimeSplits(X).ToString)
             Next
 

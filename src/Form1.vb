@@ -194,7 +194,7 @@ Partial Public Class Form1
     Private ScrPxHgt As Integer
     Private TileStrideX As Single
     Private TileStrideY As Single
-    Private Map(119, CHARACTERCOUNT - 1, 104) As String
+    Private Map(MX, MY, MM) As String
     Private WorldMapIndex(9, 11) As Integer
 
     Private MapID As Integer
