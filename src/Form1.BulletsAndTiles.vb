@@ -7,7 +7,7 @@ Partial Public Class Form1
         Dim IX, IY As Integer
         Dim TPPNT As Point
         Dim CI As Integer
-        For I As Integer = 0 To 9
+        For I As Integer = 0 To BULLETSMAX
             If Bullets(I).Activated = True Then
                 Bullets(I).Move()
                 ' The tile is taken from the centre of the 16-pixel bullet. Since \ truncates
@@ -62,12 +62,12 @@ Partial Public Class Form1
                                 CI = 0
                                 ' Finds the first free slot of 17 (0 to 16). When all are busy no
                                 ' explosion is drawn, although the tile has already changed.
-                                Do While CI <= 16
+                                Do While CI <= EXPLOSIONSMAX
                                     If ExplosionFrame(CI) = 0 Then Exit Do Else CI += 1
                                 Loop
                                 ' The drawing origin is one tile up and left of the hit tile, as
                                 ' in Detonate, where it is the corner of the 3x3 block.
-                                If CI <= 16 Then ExplosionFrame(CI) = 1 : Explosions(CI).X = 20 * (IX - 1) : Explosions(CI).Y = 20 * (IY - 1)
+                                If CI <= EXPLOSIONSMAX Then ExplosionFrame(CI) = 1 : Explosions(CI).X = 20 * (IX - 1) : Explosions(CI).Y = 20 * (IY - 1)
                             End If
                         ElseIf WaveBlocker.IndexOf(Map(IX, IY, MapID)) >= 0 Then
                             ' Setting Tick to -1 gets past the Tick = 0 expiry test, because the
@@ -173,7 +173,7 @@ Partial Public Class Form1
                                                         ' The bullet stays active, so one shot can defeat
                                                         ' several enemies.
                                                         Darksiders(YA).Activated = False
-                                                        For Z As Integer = 0 To 8
+                                                        For Z As Integer = 0 To STARSMAX
                                                             StarSplash(Z) = New PointF(Darksiders(YA).X, Darksiders(YA).Y)
                                                             ' Nine stars spread along unit vectors at angles of
                                                             ' Tick + Z radians.
@@ -384,10 +384,10 @@ Partial Public Class Form1
         Map(X + 1, Y - 1, MapID) = "8" : Map(X + 1, Y + 0, MapID) = "8" : Map(X + 1, Y + 1, MapID) = "8"
         Bbx.PlayWave(1, True)
         Dim A As Integer = 0
-        Do While A <= 16
+        Do While A <= EXPLOSIONSMAX
             If ExplosionFrame(A) = 0 Then Exit Do Else A += 1
         Loop
-        If A <= 16 Then ExplosionFrame(A) = 1 : Explosions(A).X = 20 * (X - 1) : Explosions(A).Y = 20 * (Y - 1)
+        If A <= EXPLOSIONSMAX Then ExplosionFrame(A) = 1 : Explosions(A).X = 20 * (X - 1) : Explosions(A).Y = 20 * (Y - 1)
     End Sub
 
     Private Sub ProcessRestrict(ByVal X As Integer, ByVal Y As Integer, ByVal MI As Integer)

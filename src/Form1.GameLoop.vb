@@ -28,8 +28,8 @@ Partial Public Class Form1
         ' 40 x 30 grid.
         ScrPxWide = ClientRectangle.Width
         ScrPxHgt = ClientRectangle.Height
-        TileStrideX = CSng(ScrPxWide / 40)
-        TileStrideY = CSng(ScrPxHgt / 30)
+        TileStrideX = CSng(ScrPxWide / SCRTLWIDE)
+        TileStrideY = CSng(ScrPxHgt / SCRTLHGT)
 
         ' Seeding with the hour gives every run started in the same hour the same random sequence,
         ' and the seed is only ever 0 to 23.
@@ -137,7 +137,7 @@ Partial Public Class Form1
                 BeastPsn()
 
                 If StarTimer > 0 Then
-                    For i As Integer = 0 To 8
+                    For i As Integer = 0 To STARSMAX
                         StarSplash(i).X += 8 * StarVelocity(i).X
                         StarSplash(i).Y += 8 * StarVelocity(i).Y
                         ' The nine stars are 50 apart and turn a quarter unit per tick. For i = 2
@@ -151,7 +151,7 @@ Partial Public Class Form1
                 End If
 
                 'Explosion
-                For i As Integer = 0 To 16
+                For i As Integer = 0 To EXPLOSIONSMAX
                     ' ExplosionFrame 0 marks a free slot. A live explosion counts 1 to 31 and
                     ' frees itself at 32, so each of the 17 slots lasts 31 frames.
                     If ExplosionFrame(i) > 0 Then
@@ -225,7 +225,7 @@ Partial Public Class Form1
                 RenderMenu(curframe)
             ElseIf Dispmode = DispModes.Death Then
                 If StarTimer > 0 Then
-                    For i As Integer = 0 To 8
+                    For i As Integer = 0 To STARSMAX
                         StarSplash(i).X += 8 * StarVelocity(i).X
                         StarSplash(i).Y += 8 * StarVelocity(i).Y
                         SAng(i) = 50 * i + 0.25F * (Tick Mod 360)
@@ -246,7 +246,7 @@ Partial Public Class Form1
                     MapApplyProperties()
 
                 ElseIf SecTick = 1 Then
-                    For i As Integer = 0 To 8
+                    For i As Integer = 0 To STARSMAX
                         StarSplash(i) = New PointF(Self.X, Self.Y)
                         ' Each star gets a unit vector at Tick + i radians and moves 8 pixels a
                         ' frame along it.
@@ -327,7 +327,7 @@ Partial Public Class Form1
                     If SFlagFlags And 1 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(41, 65, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             ' Tiles are 20 pixels here, so tile (41, 65) bursts at (820, 1300).
                             StarSplash(i) = New PointF(41 * 20, 65 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
@@ -343,7 +343,7 @@ Partial Public Class Form1
                     If SFlagFlags And 2 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(45, 65, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(45 * 20, 65 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -358,7 +358,7 @@ Partial Public Class Form1
                     If SFlagFlags And 4 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(49, 65, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(49 * 20, 65 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -373,7 +373,7 @@ Partial Public Class Form1
                     If SFlagFlags And 8 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(53, 65, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(53 * 20, 65 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -388,7 +388,7 @@ Partial Public Class Form1
                     If SFlagFlags And 16 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(41, 68, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(41 * 20, 68 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -403,7 +403,7 @@ Partial Public Class Form1
                     If SFlagFlags And 32 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(45, 68, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(45 * 20, 68 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -418,7 +418,7 @@ Partial Public Class Form1
                     If SFlagFlags And 64 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(49, 68, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(49 * 20, 68 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -433,7 +433,7 @@ Partial Public Class Form1
                     If SFlagFlags And 128 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(53, 68, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(53 * 20, 68 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -448,7 +448,7 @@ Partial Public Class Form1
                     If SFlagFlags And 256 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(41, 71, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(41 * 20, 71 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -463,7 +463,7 @@ Partial Public Class Form1
                     If SFlagFlags And 512 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(53, 71, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(53 * 20, 71 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -478,7 +478,7 @@ Partial Public Class Form1
                     If SFlagFlags And 1024 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(41, 74, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(41 * 20, 74 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -493,7 +493,7 @@ Partial Public Class Form1
                     If SFlagFlags And 2048 Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(53, 74, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(53 * 20, 74 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -518,7 +518,7 @@ Partial Public Class Form1
                     Dispmode = DispModes.Regular
                 End If
                 If StarTimer > 0 Then
-                    For i As Integer = 0 To 8
+                    For i As Integer = 0 To STARSMAX
                         StarSplash(i).X += 8 * StarVelocity(i).X
                         StarSplash(i).Y += 8 * StarVelocity(i).Y
                         SAng(i) = 50 * i + 0.25F * (Tick Mod 360)
@@ -542,7 +542,7 @@ Partial Public Class Form1
                     If Wintertime Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(95, 40, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(95 * 20, 40 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -557,7 +557,7 @@ Partial Public Class Form1
                     If Springtime Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(102, 40, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(102 * 20, 40 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -572,7 +572,7 @@ Partial Public Class Form1
                     If Summertime Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(95, 46, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(95 * 20, 46 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -587,7 +587,7 @@ Partial Public Class Form1
                     If Autumntime Then
                         'SFlags won't leave the dead modes, so this will only trigger in regular mode
                         Map(102, 46, MM) = "'"
-                        For i As Integer = 0 To 8
+                        For i As Integer = 0 To STARSMAX
                             StarSplash(i) = New PointF(102 * 20, 46 * 20)
                             StarVelocity(i) = New PointF(Math.Cos(Tick + i), Math.Sin(Tick + i))
                         Next
@@ -615,7 +615,7 @@ Partial Public Class Form1
                     Dispmode = DispModes.Regular
                 End If
                 If StarTimer > 0 Then
-                    For i As Integer = 0 To 8
+                    For i As Integer = 0 To STARSMAX
                         StarSplash(i).X += 8 * StarVelocity(i).X
                         StarSplash(i).Y += 8 * StarVelocity(i).Y
                         SAng(i) = 50 * i + 0.25F * (Tick Mod 360)

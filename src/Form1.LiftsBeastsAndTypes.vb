@@ -65,7 +65,7 @@ Partial Public Class Form1
         Dim I As Integer
         SelfColWithLift = 255
         I = 0
-        Do While I <= 4 AndAlso SelfColWithLift = 255
+        Do While I <= LIFTSMAX AndAlso SelfColWithLift = 255
             If Skilift(I).X <= Self.X + 16 Then
                 If Self.X <= Skilift(I).X + 20 Then
                     If Skilift(I).Y <= Self.Y + 16 Then
@@ -93,7 +93,7 @@ Partial Public Class Form1
         I = 0
         ' No map case places lift 0, so it always stays parked. A map with no case gets no lifts
         ' at all.
-        Do While I <= 4
+        Do While I <= LIFTSMAX
             Skilift(I).X = -3200
             Skilift(I).Y = -3200
             SkiHigh(I) = 0
@@ -192,7 +192,7 @@ Partial Public Class Form1
         I = 0
         ' All five beasts are parked off-field first, so a map only needs to place the beasts it
         ' uses.
-        Do While I <= 4
+        Do While I <= BEASTSMAX
             Beasts(I).X = -3200
             Beasts(I).Y = -3200
             BeastHigh(I) = 0
@@ -355,7 +355,7 @@ Partial Public Class Form1
                 Beasts(1).Y = 1320
         End Select
         I = 0
-        Do While I <= 4
+        Do While I <= BEASTSMAX
             ' Horizontal overlap with a beast alone starts the GoBeast run. Overlap on both axes
             ' kills the player. These tests are strict, unlike the <= tests used for lifts.
             If Beasts(I).X + 20 > Self.X Then

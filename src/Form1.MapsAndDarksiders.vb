@@ -11,7 +11,7 @@ Partial Public Class Form1
     Private Sub MapApplyProperties()
         MapID = WorldMapIndex(SGV.X, SGV.Y)
         Dim i As Integer
-        For i = 0 To 3
+        For i = 0 To WINDSMAX
             ' Any wind slot not filled from the map below stays at -400.
             WindLeft(i) = -400
         Next
@@ -136,7 +136,7 @@ Partial Public Class Form1
             DarksideIndexHook = -1
         End If
         ' Clears all ten bullet slots so no shot carries over from the previous map.
-        For i = 0 To 9
+        For i = 0 To BULLETSMAX
             Bullets(i).Activated = False
         Next
         Dim row As Integer
@@ -402,10 +402,10 @@ Partial Public Class Form1
         ' Enemy shots use only slots 3 to 9; slots 0 to 2 are never taken here. If all seven are
         ' active, the shot is dropped.
         Dim slot As Integer = 3
-        Do While slot <= 9 AndAlso Bullets(slot).Activated
+        Do While slot <= BULLETSMAX AndAlso Bullets(slot).Activated
             slot += 1
         Loop
-        If slot <= 9 Then
+        If slot <= BULLETSMAX Then
             Bullets(slot) = New Bullet(Darksiders(Idx).X + 0, Darksiders(Idx).Y + 0, BULLETFLIGHTTIME, CType(Darksiders(Idx).Drxn, Direction), Darksiders(Idx).Element, False)
         End If
     End Sub

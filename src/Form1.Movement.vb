@@ -231,11 +231,11 @@ YESKILLIT:              LCount += 1
                 MvmtOcc = True
             End If
             If WindsEnabled = True Then
-                For y = 0 To 3
+                For y = 0 To WINDSMAX
                     If Self.X + 16 > WindLeft(y) AndAlso Self.X < WindLeft(y) + 20 Then
                         KeyPressHandling(False, False, False, True, False)
                         MvmtOcc = True
-                        y = 3
+                        y = WINDSMAX
                     End If
                 Next
             End If

@@ -372,7 +372,7 @@ Partial Public Class Form1
                 Me.WorldMapIndex(J, K) = I
 
                 J += 1
-            Loop While J <= 9
+            Loop While J <= GX
             J = 0
 
             K += 1

@@ -152,7 +152,7 @@ Partial Public Class Form1
         End With
 
         Dim i As Integer, j As Integer
-        For j = 0 To 4
+        For j = 0 To LIFTSMAX
             ' Every quad in the death scroll shares one colour, so all of them fade together. It
             ' drops by 5 per SecTick from the low byte: SecTick = 10 gives &HFFFFCD. Past SecTick
             ' = 51 the subtraction borrows from the next byte (SecTick = 52 gives &HFFFEFB).
@@ -185,7 +185,7 @@ Partial Public Class Form1
         Next
         ' A second pass over the same five spots. Its V row follows BeastSet, its U spans 6/8 to
         ' 6.5/8, and its quads sit after the first pass in the buffer.
-        For j = 0 To 4
+        For j = 0 To LIFTSMAX
             MapVs(i) = New CustomVertex.TransformedColoredTextured( _
             (Skilift(j).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
             (Skilift(j).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY, _
@@ -211,7 +211,7 @@ Partial Public Class Form1
             '6 CustomVertices for a 1x1 tile
             i += 6
         Next
-        For j = 0 To 9
+        For j = 0 To BULLETSMAX
             ' Inactive slots emit nothing, so quads stay packed and i counts only vertices
             ' written. Bullets needs at least ten entries.
             If Bullets(j).Activated Then
@@ -315,7 +315,7 @@ Partial Public Class Form1
 
         ' Nine stars, emitted only while StarTimer is above zero.
         If StarTimer > 0 Then
-            For j = 0 To 8
+            For j = 0 To STARSMAX
                 ' Each star is a square of half-diagonal 14, spun by SAng(j) about (X + 14, Y +
                 ' 14). Corners 0 and 3 are opposite, as are 1 and 2. With SAng = 0 the corners are
                 ' (X+28, Y+14), (X+14, Y+28), (X+14, Y) and (X, Y+14).

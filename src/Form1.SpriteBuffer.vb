@@ -20,7 +20,7 @@ Partial Public Class Form1
         Dim q As Integer, v As Integer = 0
         ' Lift quads share the SDir texture column with the player but use the atlas row
         ' 0.375–0.5.
-        For q = 0 To 4
+        For q = 0 To LIFTSMAX
 
             ' Screen position = (world - Ito) scaled to pixels, minus Pyramid in whole tiles. For
             ' example, X 50, Ito.X 10, TileStrideX 32 and Pyramid.X 1 give 40×32/20 - 32 = 32.
@@ -51,7 +51,7 @@ Partial Public Class Form1
             v += 6
         Next q
 
-        For q = 0 To 4
+        For q = 0 To BEASTSMAX
 
             ' U steps in sixteenths and V in eighths of the atlas. BeastSet picks the monster row.
             MapVs(v) = New CustomVertex.TransformedColoredTextured(
@@ -79,7 +79,7 @@ Partial Public Class Form1
             v += 6
         Next q
 
-        For q = 0 To 9
+        For q = 0 To BULLETSMAX
             ' Inactive bullets emit nothing, so v only advances for live ones.
             If Bullets(q).Activated = True Then
                 MapVs(v) = New CustomVertex.TransformedColoredTextured(
@@ -177,7 +177,7 @@ Partial Public Class Form1
             ' Each of the 9 stars is a square rotated by SAng around (X+14, Y+14), with corners 14
             ' units from the centre. At angle 0 the corners are (28,14), (14,28), (14,0) and
             ' (0,14) relative to X,Y.
-            For q = 0 To 8
+            For q = 0 To STARSMAX
                 MapVs(v) = New CustomVertex.TransformedColoredTextured(
             ((StarSplash(q).X + 14 + 14 * Math.Cos(SAng(q)) - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX),
             ((StarSplash(q).Y + 14 - 14 * Math.Sin(SAng(q)) - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), 0,
@@ -206,7 +206,7 @@ Partial Public Class Form1
 
         ' Frame 0 means the slot is idle. Each explosion is three overlapping 32-unit quads, each
         ' shown over its own frame window.
-        For q = 0 To 16
+        For q = 0 To EXPLOSIONSMAX
             If ExplosionFrame(q) > 0 Then
                 ' The first puff, offset (+20, 0), shows on frames 1 to 23.
                 If ExplosionFrame(q) < 24 Then

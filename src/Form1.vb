@@ -195,11 +195,11 @@ Partial Public Class Form1
     Private TileStrideX As Single
     Private TileStrideY As Single
     Private Map(MX, MY, MM) As String
-    Private WorldMapIndex(9, 11) As Integer
+    Private WorldMapIndex(GX, GY) As Integer
 
     Private MapID As Integer
     Private MapPrev As Integer
-    Private MapDirty(104) As Boolean
+    Private MapDirty(MM) As Boolean
 
     Private Self As Point
     Private SDir As Integer
@@ -303,19 +303,19 @@ Partial Public Class Form1
     Private Springtime, Summertime, Autumntime, Wintertime As Boolean
 
 
-    Private Bullets(9) As Bullet
+    Private Bullets(BULLETSMAX) As Bullet
 
 
     Private DarksideIndexHook As Integer
     Private DarksideRange As Integer
-    Private Darksiders(107) As Darksider
+    Private Darksiders(DARKSIDERMAX) As Darksider
     Private UpKey, DownKey, LeftKey, RightKey As Keys
     Private InteractKey, ClearKey, WalkKey, RetryKey, DisplayKey, ShootKey, ChangeKey, DestroyKey As Keys
     Private ModifyKey As Boolean
 
-    Private OnRed(104) As Byte
-    Private OnGreen(104) As Byte
-    Private OnBlue(104) As Byte
+    Private OnRed(MM) As Byte
+    Private OnGreen(MM) As Byte
+    Private OnBlue(MM) As Byte
 
     Private GoLeft As Boolean
     Private GoUp As Boolean
