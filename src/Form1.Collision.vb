@@ -1,20 +1,6 @@
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-#Region " Const Declares "
-
-    'These are all of the characters I've discovered from the Font1.bmp file.
-
-
-
-
-
-#End Region
-
-#Region "CLI Declarations"
-
-#End Region
-
 #Region "CollDets"
     ''' <summary>
     ''' Returns True if any of the four cells under the 16-pixel player box holds a character in
@@ -31,16 +17,13 @@ Partial Public Class Form1
         '       variable "Map". This function is designed to be modular for use with any
         '       collision detection function.
 
-        ' Idealy, ZoomedCell would equal 20 cells here.
-        Dim ZoomedCell As Integer = 20
-
         ' Get the cells that x and y are pointing to
-        Dim IdealX As Integer = X \ ZoomedCell
-        Dim IdealY As Integer = Y \ ZoomedCell
+        Dim IdealX As Integer = X \ TLSZ
+        Dim IdealY As Integer = Y \ TLSZ
 
         ' Calculate the average cell location of the Destination.
-        Dim IdealDesX As Integer = (X + 15) \ ZoomedCell
-        Dim IdealDesY As Integer = (Y + 15) \ ZoomedCell
+        Dim IdealDesX As Integer = (X + 15) \ TLSZ
+        Dim IdealDesY As Integer = (Y + 15) \ TLSZ
 
         ' Mask for the source and destination charachters
         Dim SrcBW_Dim(3) As Char
@@ -68,16 +51,13 @@ Partial Public Class Form1
         '       This function takes in the pixel location of the source, then returns true
         '       if collision with a wall has been detected when moving right.
 
-        ' Idealy... ZoomedCell would equal 20 cells here.
-        Dim ZoomedCell As Integer = 20
-
         ' Get the cells that x and y are pointing to
-        Dim IdealX As Integer = X \ ZoomedCell
-        Dim IdealY As Integer = Y \ ZoomedCell
+        Dim IdealX As Integer = X \ TLSZ
+        Dim IdealY As Integer = Y \ TLSZ
 
         ' Calculate the average cell location of the Destination.
-        Dim IdealDesX As Integer = (X + 15) \ ZoomedCell
-        Dim IdealDesY As Integer = (Y + 15) \ ZoomedCell
+        Dim IdealDesX As Integer = (X + 15) \ TLSZ
+        Dim IdealDesY As Integer = (Y + 15) \ TLSZ
 
         ' Mask for the source and destination charachters
         Dim SrcBW_Dim(3) As Char
@@ -132,16 +112,13 @@ Partial Public Class Form1
         '       This function takes in the pixel location of the source, then returns true
         '       if collision with a wall has been detected when moving left.
 
-        ' Idealy... ZoomedCell would equal 20 cells here.
-        Dim ZoomedCell As Integer = 20
-
         ' Get the cells that x and y are pointing to
-        Dim IdealX As Integer = X \ ZoomedCell
-        Dim IdealY As Integer = Y \ ZoomedCell
+        Dim IdealX As Integer = X \ TLSZ
+        Dim IdealY As Integer = Y \ TLSZ
 
         ' Calculate the average cell location of the Destination.
-        Dim IdealDesX As Integer = (X + 15) \ ZoomedCell
-        Dim IdealDesY As Integer = (Y + 15) \ ZoomedCell
+        Dim IdealDesX As Integer = (X + 15) \ TLSZ
+        Dim IdealDesY As Integer = (Y + 15) \ TLSZ
 
         ' Mask for the source and destination charachters
         Dim SrcBW_Dim(3) As Char
@@ -195,16 +172,13 @@ Partial Public Class Form1
         '       This function takes in the pixel location of the source, then returns true
         '       if collision with a wall has been detected when moving up.
 
-        ' Idealy... ZoomedCell would equal 20 cells here.
-        Dim ZoomedCell As Integer = 20
-
         ' Get the cells that x and y are pointing to
-        Dim IdealX As Integer = X \ ZoomedCell
-        Dim IdealY As Integer = Y \ ZoomedCell
+        Dim IdealX As Integer = X \ TLSZ
+        Dim IdealY As Integer = Y \ TLSZ
 
         ' Calculate the average cell location of the Destination.
-        Dim IdealDesX As Integer = (X + 15) \ ZoomedCell
-        Dim IdealDesY As Integer = (Y + 15) \ ZoomedCell
+        Dim IdealDesX As Integer = (X + 15) \ TLSZ
+        Dim IdealDesY As Integer = (Y + 15) \ TLSZ
 
         ' Mask for the source and destination charachters
         Dim SrcBW_Dim(3) As Char
@@ -258,16 +232,13 @@ Partial Public Class Form1
         '       This function takes in the pixel location of the source, then returns true
         '       if collision with a wall has been detected when moving down.
 
-        ' Idealy... ZoomedCell would equal 20 cells here.
-        Dim ZoomedCell As Integer = 20
-
         ' Get the cells that x and y are pointing to
-        Dim IdealX As Integer = X \ ZoomedCell
-        Dim IdealY As Integer = Y \ ZoomedCell
+        Dim IdealX As Integer = X \ TLSZ
+        Dim IdealY As Integer = Y \ TLSZ
 
         ' Calculate the average cell location of the Destination.
-        Dim IdealDesX As Integer = (X + 15) \ ZoomedCell
-        Dim IdealDesY As Integer = (Y + 15) \ ZoomedCell
+        Dim IdealDesX As Integer = (X + 15) \ TLSZ
+        Dim IdealDesY As Integer = (Y + 15) \ TLSZ
 
         ' Mask for the source and destination charachters
         Dim SrcBW_Dim(3) As Char

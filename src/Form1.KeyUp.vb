@@ -189,23 +189,23 @@ Partial Public Class Form1
                     ' If the selected weapon is not owned, no bullet is created and the slot stays
                     ' free.
                     If WeaponCycler = 0 AndAlso HasExtinguisher Then
-                        Bullets(P) = New Bullet(Self.X + 0, Self.Y + 0 + RNG.Next(6) - 3, BULLETFLIGHTTIME, SDir, BulletElement.Extinguisher, True)
+                        Bullets(P) = New Bullet(Self.X, Self.Y + RNG.Next(6) - 3, BULLETFLIGHTTIME, SDir, BulletElement.Extinguisher, True)
                     ElseIf WeaponCycler = 1 AndAlso HasShockWave Then
-                        Bullets(P) = New Bullet(Self.X + 0, Self.Y + 0 + RNG.Next(6) - 3, BULLETFLIGHTTIME, SDir, BulletElement.Shockwave, True)
+                        Bullets(P) = New Bullet(Self.X, Self.Y + RNG.Next(6) - 3, BULLETFLIGHTTIME, SDir, BulletElement.Shockwave, True)
                     ElseIf WeaponCycler = 2 AndAlso HasNapalm Then
-                        Bullets(P) = New Bullet(Self.X + 0, Self.Y + 0 + RNG.Next(6) - 3, BULLETFLIGHTTIME, SDir, BulletElement.Napalm, True)
+                        Bullets(P) = New Bullet(Self.X, Self.Y + RNG.Next(6) - 3, BULLETFLIGHTTIME, SDir, BulletElement.Napalm, True)
                     ElseIf WeaponCycler = 3 AndAlso HasFreezeBeam Then
-                        Bullets(P) = New Bullet(Self.X + 0, Self.Y + 0 + RNG.Next(6) - 3, BULLETFLIGHTTIME, SDir, BulletElement.FreezeBeam, True)
+                        Bullets(P) = New Bullet(Self.X, Self.Y + RNG.Next(6) - 3, BULLETFLIGHTTIME, SDir, BulletElement.FreezeBeam, True)
                     End If
                 Else
                     If WeaponCycler = 0 AndAlso HasExtinguisher Then
-                        Bullets(P) = New Bullet(Self.X + 0 + RNG.Next(6) - 3, Self.Y + 0, BULLETFLIGHTTIME, SDir, BulletElement.Extinguisher, True)
+                        Bullets(P) = New Bullet(Self.X + RNG.Next(6) - 3, Self.Y, BULLETFLIGHTTIME, SDir, BulletElement.Extinguisher, True)
                     ElseIf WeaponCycler = 1 AndAlso HasShockWave Then
-                        Bullets(P) = New Bullet(Self.X + 0 + RNG.Next(6) - 3, Self.Y + 0, BULLETFLIGHTTIME, SDir, BulletElement.Shockwave, True)
+                        Bullets(P) = New Bullet(Self.X + RNG.Next(6) - 3, Self.Y, BULLETFLIGHTTIME, SDir, BulletElement.Shockwave, True)
                     ElseIf WeaponCycler = 2 AndAlso HasNapalm Then
-                        Bullets(P) = New Bullet(Self.X + 0 + RNG.Next(6) - 3, Self.Y + 0, BULLETFLIGHTTIME, SDir, BulletElement.Napalm, True)
+                        Bullets(P) = New Bullet(Self.X + RNG.Next(6) - 3, Self.Y, BULLETFLIGHTTIME, SDir, BulletElement.Napalm, True)
                     ElseIf WeaponCycler = 3 AndAlso HasFreezeBeam Then
-                        Bullets(P) = New Bullet(Self.X + 0 + RNG.Next(6) - 3, Self.Y + 0, BULLETFLIGHTTIME, SDir, BulletElement.FreezeBeam, True)
+                        Bullets(P) = New Bullet(Self.X + RNG.Next(6) - 3, Self.Y, BULLETFLIGHTTIME, SDir, BulletElement.FreezeBeam, True)
                     End If
                 End If
             End If

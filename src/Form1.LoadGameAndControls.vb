@@ -1,10 +1,6 @@
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-#Region " Globals "
-
-#End Region
-
 #Region " Save and Load "
 
     ''' <summary>
@@ -714,7 +710,6 @@ Partial Public Class Form1
     ''' together, or every binding after the change shifts onto the wrong action.
     ''' </summary>
     Private Sub LoadControls()
-        Dim U As Integer
         Dim Str As String
         Dim SR As New System.IO.StreamReader(Application.StartupPath & "\ctrls.txt")
         Str = SR.ReadLine
@@ -752,7 +747,6 @@ Partial Public Class Form1
     ''' comma-joined name, which LoadControls can parse back.
     ''' </summary>
     Private Sub SaveControls()
-        Dim U As Integer
         Dim SW As New System.IO.StreamWriter(Application.StartupPath & "\ctrls.txt")
         SW.WriteLine(UpKey.ToString)
         SW.WriteLine(DownKey.ToString)

@@ -176,48 +176,48 @@ Partial Public Class Form1
                         ' cell string as a substring of Burnables.
                         If Burnables.IndexOf(Map(col - 1, row, MapID)) >= 0 Then Map(col - 1, row, MapID) = "^"
                         If Burnables.IndexOf(Map(col, row - 1, MapID)) >= 0 Then Map(col, row - 1, MapID) = "^"
-                        ' Right and lower neighbours get ChrW(26) instead of "^" because the scan
+                        ' Right and lower neighbours get Chr26 instead of "^" because the scan
                         ' has not reached them yet; a fresh "^" there would spread again in this
-                        ' same pass. The second loop turns ChrW(26) into "^".
-                        If Burnables.IndexOf(Map(col + 1, row, MapID)) >= 0 Then Map(col + 1, row, MapID) = ChrW(26)
-                        If Burnables.IndexOf(Map(col, row + 1, MapID)) >= 0 Then Map(col, row + 1, MapID) = ChrW(26)
+                        ' same pass. The second loop turns Chr26 into "^".
+                        If Burnables.IndexOf(Map(col + 1, row, MapID)) >= 0 Then Map(col + 1, row, MapID) = Chr26
+                        If Burnables.IndexOf(Map(col, row + 1, MapID)) >= 0 Then Map(col, row + 1, MapID) = Chr26
                     End If
                 End If
             Next
         Next
         Dim newTile, oldTile As String
         ' Gates run on a 480-tick cycle with one step every 60 ticks. The first four steps turn
-        ' ChrW(23), ChrW(25) and ChrW(24) into "2A", "2B" and "2C". The last four turn them back.
+        ' Chr23, Chr25 and Chr24 into "2A", "2B" and "2C". The last four turn them back.
         ' Phases 180 and 420 repeat an earlier pair.
         Dim phase As Integer = Tick Mod 480
         If phase = 0 Then
-            oldTile = ChrW(23)
+            oldTile = Chr23
             newTile = "2A"
         ElseIf phase = 60 Then
-            oldTile = ChrW(25)
+            oldTile = Chr25
             newTile = "2B"
         ElseIf phase = 120 Then
-            oldTile = ChrW(24)
+            oldTile = Chr24
             newTile = "2C"
         ElseIf phase = 180 Then
-            oldTile = ChrW(23)
+            oldTile = Chr23
             newTile = "2A"
         ElseIf phase = 240 Then
             oldTile = "2C"
-            newTile = ChrW(24)
+            newTile = Chr24
         ElseIf phase = 300 Then
             oldTile = "2B"
-            newTile = ChrW(25)
+            newTile = Chr25
         ElseIf phase = 360 Then
             oldTile = "2A"
-            newTile = ChrW(23)
+            newTile = Chr23
         ElseIf phase = 420 Then
             oldTile = "2C"
-            newTile = ChrW(24)
+            newTile = Chr24
         End If
         For row = 0 To MY
             For col = 0 To MX
-                If Map(col, row, MapID) = ChrW(26) Then
+                If Map(col, row, MapID) = Chr26 Then
                     Map(col, row, MapID) = "^"
                 ElseIf Map(col, row, MapID) = oldTile Then
                     Map(col, row, MapID) = newTile
@@ -227,7 +227,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub HandleDarkside()
-        Dim solidTiles As String = "3/?""#_‹Ž’ºš›œ" & ChrW(&H9D) & "ž´–1+$,()*PRT`ŠŒ‘Ÿ¡¨¥¦³" & ChrW(&H94) & "2vwxy"
+        Dim solidTiles As String = GeneralWall & "2vwxy"
         If DarksideIndexHook > -1 Then
             Dim i As Integer = DarksideIndexHook
             ' Because of the sorted order, this loop covers only this map's entries, starting at
@@ -406,7 +406,7 @@ Partial Public Class Form1
             slot += 1
         Loop
         If slot <= BULLETSMAX Then
-            Bullets(slot) = New Bullet(Darksiders(Idx).X + 0, Darksiders(Idx).Y + 0, BULLETFLIGHTTIME, CType(Darksiders(Idx).Drxn, Direction), Darksiders(Idx).Element, False)
+            Bullets(slot) = New Bullet(Darksiders(Idx).X, Darksiders(Idx).Y, BULLETFLIGHTTIME, CType(Darksiders(Idx).Drxn, Direction), Darksiders(Idx).Element, False)
         End If
     End Sub
 

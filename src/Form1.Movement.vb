@@ -216,14 +216,14 @@ Partial Public Class Form1
         SelfIcons(1) = Map((Self.X + 16 - 1) \ 20, Self.Y \ 20, MapID)(0)
         SelfIcons(2) = Map(Self.X \ 20, (Self.Y + 16 - 1) \ 20, MapID)(0)
         SelfIcons(3) = Map((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20, MapID)(0)
-        If Tick Mod 1 = 0 AndAlso SelfLift = 255 Then
-            If ";{|}".IndexOf(SelfIcons(0)) >= 0 OrElse ";{|}".IndexOf(SelfIcons(1)) >= 0 OrElse ";{|}".IndexOf(SelfIcons(2)) >= 0 OrElse ";{|}".IndexOf(SelfIcons(3)) >= 0 Then
+        If Tick Mod RAPIDSRESOLUTION = 0 AndAlso SelfLift = 255 Then
+            If Crevices.IndexOf(SelfIcons(0)) >= 0 OrElse Crevices.IndexOf(SelfIcons(1)) >= 0 OrElse Crevices.IndexOf(SelfIcons(2)) >= 0 OrElse Crevices.IndexOf(SelfIcons(3)) >= 0 Then
                 For y = 0 To 3
-                    If SelfIcons(y) = "v"c OrElse SelfIcons(y) = CStr(Chr(28)) Then UCount += 1
-                    If SelfIcons(y) = "w"c OrElse SelfIcons(y) = CStr(Chr(29)) Then ICount += 1
-                    If SelfIcons(y) = "x"c OrElse SelfIcons(y) = CStr(Chr(30)) Then DCount += 1
-                    If SelfIcons(y) = "y"c OrElse SelfIcons(y) = CStr(Chr(31)) Then GoTo YESKILLIT
-                    If SelfIcons(y) = CStr(Chr(27)) Then
+                    If SelfIcons(y) = "v"c OrElse SelfIcons(y) = Chr28 Then UCount += 1
+                    If SelfIcons(y) = "w"c OrElse SelfIcons(y) = Chr29 Then ICount += 1
+                    If SelfIcons(y) = "x"c OrElse SelfIcons(y) = Chr30 Then DCount += 1
+                    If SelfIcons(y) = "y"c OrElse SelfIcons(y) = Chr31 Then GoTo YESKILLIT
+                    If SelfIcons(y) = Chr27 Then
 YESKILLIT:              LCount += 1
                     End If
                 Next
@@ -290,7 +290,7 @@ YESKILLIT:              LCount += 1
                     If TeleportCooldown = 0 Then TakeTheStairs(False)
                 ElseIf SelfIcons(0) = ">"c AndAlso SelfIcons(1) = ">"c AndAlso SelfIcons(2) = ">"c AndAlso SelfIcons(3) = ">"c Then
                     If TeleportCooldown = 0 Then TakeTheStairs(True)
-                ElseIf SelfIcons(0) = CStr(Chr(18)) AndAlso SelfIcons(1) = CStr(Chr(18)) AndAlso SelfIcons(2) = CStr(Chr(18)) AndAlso SelfIcons(3) = CStr(Chr(18)) Then
+                ElseIf SelfIcons(0) = Chr18 AndAlso SelfIcons(1) = Chr18 AndAlso SelfIcons(2) = Chr18 AndAlso SelfIcons(3) = Chr18 Then
                     ProcessRestrict(Self.X \ 20, Self.Y \ 20, MapID)
                 Else
                     Dim DiscoveryString As String
@@ -310,21 +310,21 @@ YESKILLIT:              LCount += 1
                         DiscoveryString = Map((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20, MapID).Substring(1)
                         Map((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20, MapID) = SuitableReplacement((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20)
                         ProcessDiscovery(DiscoveryString)
-                    ElseIf SelfIcons(0) = CStr(Chr(19)) Then
+                    ElseIf SelfIcons(0) = Chr19 Then
                         AssignEvent(Self.X \ 20, Self.Y \ 20)
-                    ElseIf SelfIcons(1) = CStr(Chr(19)) Then
+                    ElseIf SelfIcons(1) = Chr19 Then
                         AssignEvent((Self.X + 16 - 1) \ 20, Self.Y \ 20)
-                    ElseIf SelfIcons(2) = CStr(Chr(19)) Then
+                    ElseIf SelfIcons(2) = Chr19 Then
                         AssignEvent(Self.X \ 20, (Self.Y + 16 - 1) \ 20)
-                    ElseIf SelfIcons(3) = CStr(Chr(19)) Then
+                    ElseIf SelfIcons(3) = Chr19 Then
                         AssignEvent((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20)
-                    ElseIf SelfIcons(0) = CStr(Chr(20)) Then
+                    ElseIf SelfIcons(0) = Chr20 Then
                         Detonate(Self.X \ 20, Self.Y \ 20)
-                    ElseIf SelfIcons(1) = CStr(Chr(20)) Then
+                    ElseIf SelfIcons(1) = Chr20 Then
                         Detonate((Self.X + 16 - 1) \ 20, Self.Y \ 20)
-                    ElseIf SelfIcons(2) = CStr(Chr(20)) Then
+                    ElseIf SelfIcons(2) = Chr20 Then
                         Detonate(Self.X \ 20, (Self.Y + 16 - 1) \ 20)
-                    ElseIf SelfIcons(3) = CStr(Chr(20)) Then
+                    ElseIf SelfIcons(3) = Chr20 Then
                         Detonate((Self.X + 16 - 1) \ 20, (Self.Y + 16 - 1) \ 20)
                     ElseIf SelfIcons(0) = "^"c Then
                         If SelfIcons(1) = "^"c OrElse SelfIcons(2) = "^"c OrElse SelfIcons(3) = "^"c Then

@@ -12,36 +12,6 @@ Imports Microsoft.DirectX.AudioVideoPlayback
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-#Region " Variables and Definitions "
-
-#Region " Constants "
-
-#End Region
-
-#Region " Device and General "
-
-#End Region
-
-#Region " Displays "
-
-#End Region
-
-#Region " Texture "
-#End Region
-
-#Region " Control Variables "
-
-#End Region
-
-#Region " Real Time Logic "
-
-#End Region
-
-#Region " Interface Background "
-#End Region
-
-#End Region
-
 #Region " Subroutines "
 
 #Region " Direct 3D "
@@ -61,11 +31,9 @@ Partial Public Class Form1
 
         ' Lock(0, 0) locks the whole buffer. Writes to Verts reach the buffer only between this
         ' lock and the Unlock below.
-        Dim RegBFR As System.Array = TextBfr.Lock(0, 0)
-        Dim Verts() As CustomVertex.TransformedColoredTextured = RegBFR
+        Dim Verts() As CustomVertex.TransformedColoredTextured = TextBfr.Lock(0, 0)
         ' The lines to draw are emptied first, so nothing of a longer text before stays in them.
         Array.Clear(Verts, 0, 540 * CusLines)
-        Dim Ch As CustomVertex.TransformedColoredTextured
 
         Dim C, CX, CY As Integer
         Dim Sh As Integer
@@ -80,9 +48,9 @@ Partial Public Class Form1
                 ' one cell's width and height. Codes of 128 and above fall below the texture's
                 ' eight rows.
                 CX = Convert.ToInt32(CusText(Sh).Chars(C))
-                CY = CX \ &H10
+                CY = CX \ 16
 
-                CX = CX Mod &H10
+                CX = CX Mod 16
 
                 If Dispmode = DispModes.MainMenu Then
 
@@ -145,7 +113,6 @@ Partial Public Class Form1
     ''' Writes the elapsed time as "HH:MM:SS": 8 quads and 48 vertices, drawn as 16 triangles.
     ''' </summary>
     Private Sub SetupTimer()
-        Dim RegBFR As System.Array
         Dim Verts() As CustomVertex.TransformedColoredTextured
 
         Dim TX, C As Integer
@@ -153,12 +120,11 @@ Partial Public Class Form1
         Dim CFr As String
         ' This reads Tick as 60 per second. Tick = 7384 gives 7384 \ 3600 = 2 minutes and 7384 \
         ' 60 = 123, Mod 60 = 3 seconds, so "00:02:03". Hours wrap at 60.
-        CFr = (Tick \ 216000 Mod 60).ToString("00") & ":" & (Tick \ &HE10 Mod 60).ToString("00") & ":" & (Tick \ &H3C Mod 60).ToString("00")
+        CFr = (Tick \ 216000 Mod 60).ToString("00") & ":" & (Tick \ 3600 Mod 60).ToString("00") & ":" & (Tick \ 60 Mod 60).ToString("00")
 
         CTx = 16
 
-        RegBFR = TimerBfr.Lock(0, 0)
-        Verts = RegBFR
+        Verts = TimerBfr.Lock(0, 0)
         TX = 0
         For C = 0 To 7
             ' Characters 2 and 5 are the colons. They sample a half-width cell at u = 13/16 but
@@ -354,7 +320,7 @@ Partial Public Class Form1
 
         Dim SR As New StreamReader(FN)
         Dim DS As String
-        Dim IS_() As String
+        Dim Cells() As String
 
         Dim J, I, K As Integer
 
@@ -362,21 +328,21 @@ Partial Public Class Form1
             DS = SR.ReadLine
             ' The split is on single spaces, so doubled spaces give empty tokens that
             ' Integer.Parse rejects. Tokens after the tenth are ignored.
-            IS_ = DS.Split(New Char() {" "c})
+            Cells = DS.Split(New Char() {" "c})
 
             Do
-                DS = IS_(J)
+                DS = Cells(J)
                 I = Integer.Parse(DS)
 
                 ' The first index is the column and the second is the line.
-                Me.WorldMapIndex(J, K) = I
+                WorldMapIndex(J, K) = I
 
                 J += 1
             Loop While J <= GX
             J = 0
 
             K += 1
-        Loop While K <= Form1.GY
+        Loop While K <= GY
         SR.Close()
 
     End Sub
@@ -391,13 +357,13 @@ Partial Public Class Form1
         Dim PS As String()
         Dim D As String
 
-        Do While I <= Form1.DARKSIDERMAX
+        Do While I <= DARKSIDERMAX
             D = SR.ReadLine
             PS = D.Split(New Char() {" "c})
 
             ' Field 0 of each line is skipped. Fields 1 to 3 and 5 must parse as integers, and
             ' only the first character of field 4 is used.
-            Me.Darksiders(I) = New Form1.Darksider(Int32.Parse(PS(1)), Int32.Parse(PS(2)), Int32.Parse(PS(3)), PS(4).Chars(0), Int32.Parse(PS(5)))
+            Darksiders(I) = New Darksider(Int32.Parse(PS(1)), Int32.Parse(PS(2)), Int32.Parse(PS(3)), PS(4).Chars(0), Int32.Parse(PS(5)))
 
             I += 1
         Loop
@@ -430,7 +396,7 @@ Partial Public Class Form1
                     I = SS.IndexOf("@"c, J)
                     I = I - J
 
-                    Me.Map(K, R, MI) = SS.Substring(J, I)
+                    Map(K, R, MI) = SS.Substring(J, I)
                     K += 1
                     J += 1 + I
                     ' This continues the inner Do, and its Loop While check still sees the K
@@ -440,26 +406,26 @@ Partial Public Class Form1
 
                 Select Case CH
                     Case "0"
-                        ' Next(&H18) returns 0 to 23, so each '0' cell becomes "6" or "7" with a
+                        ' Next(24) returns 0 to 23, so each '0' cell becomes "6" or "7" with a
                         ' chance of 1 in 24 each, and stays "0" otherwise.
-                        I = RNG.Next(&H18)
+                        I = RNG.Next(24)
                         If I = 0 Then
-                            Me.Map(K, R, MI) = "6"
+                            Map(K, R, MI) = "6"
                         ElseIf I = 1 Then
-                            Me.Map(K, R, MI) = "7"
+                            Map(K, R, MI) = "7"
                         Else
-                            Me.Map(K, R, MI) = "0"
+                            Map(K, R, MI) = "0"
                         End If
                     Case Else
-                        Me.Map(K, R, MI) = SS.Substring(J, 1)
+                        Map(K, R, MI) = SS.Substring(J, 1)
                 End Select
                 K += 1
                 J += 1
-            Loop While K <= Form1.MX
+            Loop While K <= MX
             K = 0
             J = 0
             R += 1
-        Loop While R <= Form1.MY
+        Loop While R <= MY
 
         SR.Close()
 
@@ -488,7 +454,7 @@ Partial Public Class Form1
                 Select Case CH
                     ' '!' is in this list, so a "!...@" cell still moves J past its text but
                     ' leaves Map as it was. "?...@" cells are always rewritten.
-                    Case "/"c, "!"c, "("c, "*"c, ")"c, ChrW(&H12)
+                    Case "/"c, "!"c, "("c, "*"c, ")"c, Chr18
                         B = True
                 End Select
 
@@ -496,7 +462,7 @@ Partial Public Class Form1
 
                     I = SS.IndexOf("@"c, J)
                     I = I - J
-                    If Not B Then Me.Map(K, R, MI) = SS.Substring(J, I)
+                    If Not B Then Map(K, R, MI) = SS.Substring(J, I)
                     K += 1
                     J += 1 + I
                     Continue Do
@@ -505,25 +471,25 @@ Partial Public Class Form1
                 If Not B Then
                     Select Case CH
                         Case "0"
-                            I = RNG.Next(&H18)
+                            I = RNG.Next(24)
                             If I = 0 Then
-                                Me.Map(K, R, MI) = "6"
+                                Map(K, R, MI) = "6"
                             ElseIf I = 1 Then
-                                Me.Map(K, R, MI) = "7"
+                                Map(K, R, MI) = "7"
                             Else
-                                Me.Map(K, R, MI) = "0"
+                                Map(K, R, MI) = "0"
                             End If
                         Case Else
-                            Me.Map(K, R, MI) = SS.Substring(J, 1)
+                            Map(K, R, MI) = SS.Substring(J, 1)
                     End Select
                 End If
                 K += 1
                 J += 1
-            Loop While K <= Form1.MX
+            Loop While K <= MX
             K = 0
             J = 0
             R += 1
-        Loop While R <= Form1.MY
+        Loop While R <= MY
 
         SR.Close()
 

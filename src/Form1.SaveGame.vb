@@ -7,11 +7,6 @@ Imports System.Drawing.Imaging
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-#Region "Variables"
-
-
-#End Region
-
     ''' <summary>
     ''' Writes the save file as one value per line and moves the save point to the current position.
     ''' A Nothing file name does nothing at all: no file is written and the save point stays where
@@ -19,7 +14,7 @@ Partial Public Class Form1
     ''' removed or reordered here changes the file format.
     ''' </summary>
     Private Sub SaveGame(ByVal FN As String)
-        If Not FN Is Nothing Then ' FN is not Nothing. 
+        If Not FN Is Nothing Then
             Dim X As Integer
             ' Opening the file comes before the save point is moved, so a path that cannot be
             ' opened leaves the old save point in place. An existing file at this path is

@@ -22,10 +22,8 @@ Partial Public Class Form1
     Private Sub SetupScrollSpriteBuffer()
         'This sub is used for calculating vertices and drawing the sprite buffer in a scroll occupying a full map.
 
-        With SpriteBfr
-            ' Lock(0, 0) maps the whole buffer. It has to be unlocked before the buffer is drawn.
-            MapVs = CType(SpriteBfr.Lock(0, 0), CustomVertex.TransformedColoredTextured())
-        End With
+        ' Lock(0, 0) maps the whole buffer. It has to be unlocked before the buffer is drawn.
+        MapVs = SpriteBfr.Lock(0, 0)
         Dim i As Integer
         ' 0 is left, 1 up, 2 right, 3 down. Any other ScrollDir writes no vertices into the locked
         ' buffer.
@@ -147,9 +145,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub SetupDeathSpriteBuffer()
         'This sub is used for calculating vertices and drawing the sprite buffer in its death scroll.
-        With SpriteBfr
-            MapVs = CType(SpriteBfr.Lock(0, 0), CustomVertex.TransformedColoredTextured())
-        End With
+        MapVs = SpriteBfr.Lock(0, 0)
 
         Dim i As Integer, j As Integer
         For j = 0 To LIFTSMAX
@@ -160,24 +156,24 @@ Partial Public Class Form1
             (Skilift(j).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
             (Skilift(j).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY, _
             0, 1, &HFFFFFF - 5 * SecTick, _
-            SDir / 16, &H3 / 8)
+            SDir / 16, 3 / 8)
             ' Marker quads are 20 units, a full tile stride, unlike the 16-unit player and bullet
             ' quads.
             MapVs(i + 1) = New CustomVertex.TransformedColoredTextured( _
            (Skilift(j).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
             (Skilift(j).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY, _
             0, 1, &HFFFFFF - 5 * SecTick, _
-            (SDir + 1) / 16, &H3 / 8)
+            (SDir + 1) / 16, 3 / 8)
             MapVs(i + 2) = New CustomVertex.TransformedColoredTextured( _
             (Skilift(j).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
             (Skilift(j).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY, _
             0, 1, &HFFFFFF - 5 * SecTick, _
-            SDir / 16, &H4 / 8)
+            SDir / 16, 4 / 8)
             MapVs(i + 3) = New CustomVertex.TransformedColoredTextured( _
            (Skilift(j).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
             (Skilift(j).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY, _
             0, 1, &HFFFFFF - 5 * SecTick, _
-            (SDir + 1) / 16, &H4 / 8)
+            (SDir + 1) / 16, 4 / 8)
             MapVs(i + 4) = MapVs(i + 2)
             MapVs(i + 5) = MapVs(i + 1)
             '6 CustomVertices for a 1x1 tile
@@ -221,22 +217,22 @@ Partial Public Class Form1
                 (Bullets(j).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
                 (Bullets(j).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY, _
                 0, 1, &HFFFFFF - 5 * SecTick, _
-                CType(Bullets(j).Element, Integer) / 16, 14 / 16)
+                Bullets(j).Element / 16, 14 / 16)
                 MapVs(i + 1) = New CustomVertex.TransformedColoredTextured( _
                (Bullets(j).X + 16 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
                 (Bullets(j).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY, _
                 0, 1, &HFFFFFF - 5 * SecTick, _
-                (CType(Bullets(j).Element, Integer) + 1) / 16, 14 / 16)
+                (Bullets(j).Element + 1) / 16, 14 / 16)
                 MapVs(i + 2) = New CustomVertex.TransformedColoredTextured( _
                 (Bullets(j).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
                  (Bullets(j).Y + 16 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY, _
                 0, 1, &HFFFFFF - 5 * SecTick, _
-                CType(Bullets(j).Element, Integer) / 16, 16 / 16)
+                Bullets(j).Element / 16, 16 / 16)
                 MapVs(i + 3) = New CustomVertex.TransformedColoredTextured( _
                (Bullets(j).X + 16 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX, _
                 (Bullets(j).Y + 16 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY, _
                 0, 1, &HFFFFFF - 5 * SecTick, _
-                (CType(Bullets(j).Element, Integer) + 1) / 16, 16 / 16)
+                (Bullets(j).Element + 1) / 16, 16 / 16)
                 MapVs(i + 4) = MapVs(i + 2)
                 MapVs(i + 5) = MapVs(i + 1)
                 '6 CustomVertices for a 1x1 tile
