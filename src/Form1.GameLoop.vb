@@ -1,5 +1,4 @@
 Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX
 Imports System.IO
 
 Partial Public Class Form1

@@ -1,13 +1,5 @@
 Option Explicit On 
 
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX.Direct3DX
-Imports DS = Microsoft.DirectX.DirectSound
-Imports DM = Microsoft.DirectX.AudioVideoPlayback
-Imports System.Math
-Imports System.IO
-
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 

@@ -1,5 +1,3 @@
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
 Imports System.ComponentModel
 
 Partial Public Class Form1

@@ -1,8 +1,4 @@
-Imports System.Math
-Imports System.Drawing
-Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX.AudioVideoPlayback
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

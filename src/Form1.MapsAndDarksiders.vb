@@ -1,9 +1,4 @@
 Option Strict On
-Imports System.Math
-Imports System
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.VisualBasic
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

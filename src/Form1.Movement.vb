@@ -1,9 +1,3 @@
-Imports System.Data.OleDb
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX.DirectSound
-Imports Microsoft.DirectX.AudioVideoPlayback
-
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
     Private Sub KeyPressHandling(ByVal ProcLeft As Boolean, ByVal ProcUp As Boolean, ByVal ProcRight As Boolean, ByVal ProcDown As Boolean, ByVal AutoFace As Boolean)

@@ -1,11 +1,7 @@
 #Region " Imports "
 
-Imports System.Math
-Imports System.Drawing
 Imports System.IO
-Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX.AudioVideoPlayback
 
 #End Region
 

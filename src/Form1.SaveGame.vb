@@ -1,9 +1,5 @@
 Imports System.IO
 
-Imports Microsoft.DirectX.DirectSound
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-Imports System.Drawing.Imaging
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 

@@ -1,9 +1,4 @@
-Imports System.Runtime.InteropServices
-Imports System.Math
-Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX.DirectSound
-Imports Microsoft.DirectX.AudioVideoPlayback
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

@@ -1,10 +1,6 @@
 Imports Microsoft.DirectX.Direct3D.CustomVertex
 Imports Microsoft.DirectX.Direct3D
 Imports Microsoft.DirectX
-Imports Microsoft.DirectX.AudioVideoPlayback
-Imports Microsoft.DirectX.DirectSound
-Imports Microsoft.VisualBasic.FileIO.FileSystem
-Imports System.Text
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

@@ -1,6 +1,5 @@
 Imports Microsoft.DirectX.DirectSound
 Imports Microsoft.DirectX.AudioVideoPlayback
-Imports System.Math
 
 ''' <summary>
 ''' Holds one DirectSound device, a fixed array of sound-effect buffers addressed by slot number,
