@@ -27,8 +27,8 @@ Partial Public Class Form1
         ' 40 x 30 grid.
         ScrPxWide = ClientRectangle.Width
         ScrPxHgt = ClientRectangle.Height
-        TileStrideX = CSng(ScrPxWide / SCRTLWIDE)
-        TileStrideY = CSng(ScrPxHgt / SCRTLHGT)
+        TileStrideX = ScrPxWide / SCRTLWIDE
+        TileStrideY = ScrPxHgt / SCRTLHGT
 
         ' Seeding with the hour gives every run started in the same hour the same random sequence,
         ' and the seed is only ever 0 to 23.
@@ -209,8 +209,8 @@ Partial Public Class Form1
                 CusText(0) = "  --LOAD GAME (Press Delete to clear selected file)--"
                 CusText(1) = ""
                 For i As Integer = 0 To 3
-                    If File.Exists(Application.StartupPath & "\S" & CStr(i + 1) & ".qls") Then
-                        CusText(i + 2) = "  FILE " & (i + 1).ToString & " " & File.GetLastWriteTime(Application.StartupPath & "\S" & CStr(i + 1) & ".qls").ToString("yyyy MMM dd HH:mm")
+                    If File.Exists(Application.StartupPath & "\S" & (i + 1) & ".qls") Then
+                        CusText(i + 2) = "  FILE " & (i + 1).ToString & " " & File.GetLastWriteTime(Application.StartupPath & "\S" & (i + 1) & ".qls").ToString("yyyy MMM dd HH:mm")
                     End If
                 Next
                 CusText(6) = "  < BACK TO MAIN MENU"
