@@ -145,7 +145,8 @@ Partial Public Class Form1
                     End If
                     ' Extinguisher shots never harm the player or enemies.
                     If Bullets(I).Element <> BulletElement.Extinguisher Then
-                        ' Hits on the player and on enemies count only while Tick is below BULLETFLIGHTTIME - 3.
+                        ' Hits on the player and on enemies count only while Tick is below
+                        ' BULLETFLIGHTTIME - 3.
                         If Bullets(I).Tick < BULLETFLIGHTTIME - 3 Then
                             ' This is a strict 16-by-16 box overlap, so boxes that only touch do
                             ' not count. For example, bullet X = 100 against Self.X = 116 is no

@@ -35,8 +35,8 @@ Partial Public Class Form1
         Dim Sh As Integer
 
         ' Each line takes 540 vertices: 90 characters (CHARACTERCOUNT) times 6 vertices. C stops
-        ' at CHARACTERCOUNT - 1 (89), so longer lines are cut at 90 characters and never spill into the next
-        ' line's slots.
+        ' at CHARACTERCOUNT - 1 (89), so longer lines are cut at 90 characters and never spill into
+        ' the next line's slots.
         For Sh = 0 To CusLines - 1
             For C = 0 To Math.Min(CHARACTERCOUNT - 1, CusText(Sh).Length - 1)
                 ' The font texture is a grid of 16 columns by 8 rows, indexed by character code.
